@@ -1,0 +1,3 @@
+Friend Interface IDbServerQueries
+  Function GetFields() As String
+End Interface
