@@ -6,8 +6,7 @@ Imports System.Runtime.InteropServices
 ''' fails.
 ''' </summary>
 <ComImport(),
- Guid("58451B0E-10A7-44E4-B91A-A06E42A95575"),
- TypeIdentifier()>
+ Guid("58451B0E-10A7-44E4-B91A-A06E42A95575")>
 Public Interface IDataProvider
   Function GetDataKey(keys As IList(Of String)) As String
   ''' <summary>
@@ -19,16 +18,14 @@ Public Interface IDataProvider
 End Interface
 
 <ComImport(),
- Guid("58451B0E-10A7-44E4-B91A-A06E42A95578"),
- TypeIdentifier()>
+ Guid("58451B0E-10A7-44E4-B91A-A06E42A95578")>
 Public Interface IDataProvider2
   Inherits IDataProvider
   Sub Initialize(settings As IDictionary(Of String, Object))
 End Interface
 
 <ComImport(),
- Guid("58451B0E-10A7-44E4-B91A-A06E42A95579"),
- TypeIdentifier()>
+ Guid("58451B0E-10A7-44E4-B91A-A06E42A95579")>
 Public Interface IDataProvider3
   Inherits IDataProvider2
   Sub GetSynonyms(synonyms As IDictionary(Of String, String))

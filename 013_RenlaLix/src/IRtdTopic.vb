@@ -6,6 +6,7 @@ Friend Interface IRtdTopic
   ''' </summary>
   Function HasNewData(ByRef value As Object, ByRef topicTime As DateTime, ByRef rowTime As DateTime, ByRef reason As Integer) As Boolean
   Function GetData() As Object
+  ReadOnly Property Row() As RtdRow
   Function GetLastError() As Integer
   Function GetLastMessage() As String
   Property IsFree() As Boolean

@@ -288,10 +288,9 @@ MustInherit Class RtdRow
     Friend Sub Update(newValues As Dictionary(Of String, Object), timeStamp As DateTime)
 
         If newValues.Count <> 0 Then
-            Me.Values.Clear()
-            For Each Pair In newValues
-                Me.Values.Add(Pair.Key, Pair.Value)
-            Next
+            ' A new dictionary replaces the old one whole, so a reader on Excel's thread never
+            ' sees it half filled.
+            Me.Values = New Dictionary(Of String, Object)(newValues, StringComparer.OrdinalIgnoreCase)
             Me.LastUpdate = timeStamp
         End If
 

@@ -4,7 +4,7 @@
 Friend Class RtdTopicTick
     Implements IRtdTopic
 
-    Friend Property Row As RtdRow
+    Friend Property Row As RtdRow Implements IRtdTopic.Row
     Friend Property Column As RtdColumn
     Public Property IsFree As Boolean Implements IRtdTopic.IsFree
 

@@ -10,8 +10,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 ''' fail.
 ''' </summary>
 <ComImport(),
- Guid("A43788C1-D91B-11D3-8F39-00C04F3651B8"),
- TypeIdentifier()> _
+ Guid("A43788C1-D91B-11D3-8F39-00C04F3651B8")> _
 Public Interface IRTDUpdateEvent
 
     <DispId(10)>
@@ -21,8 +20,7 @@ End Interface
 
 
 <ComImport(),
- Guid("EC0E6191-DB51-11D3-8F3E-00C04F3651B8"),
- TypeIdentifier()> _
+ Guid("EC0E6191-DB51-11D3-8F3E-00C04F3651B8")> _
 Public Interface IRtdServer
     <DispId(10)>
     Function ServerStart(<[In], MarshalAs(UnmanagedType.Interface)> CallbackObject As IRTDUpdateEvent) As Integer

@@ -1,0 +1,56 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Drives an RtdServer as Excel does: it is the server's callback, and Refresh collects what
+''' RefreshData returns after each UpdateNotify.
+''' </summary>
+Friend Class RtdHost
+    Implements IRTDUpdateEvent, IDisposable
+
+    Friend ReadOnly Server As New RtdServer
+    Private ReadOnly Signal As New Threading.AutoResetEvent(False)
+    Private NextTopicID As Integer
+    ''' <summary>The last value that each topic received.</summary>
+    Friend ReadOnly Latest As New Dictionary(Of Integer, Object)
+
+    Friend Sub New()
+        Server.ServerStart(Me)
+    End Sub
+
+    Public Sub UpdateNotify() Implements IRTDUpdateEvent.UpdateNotify
+        Signal.Set()
+    End Sub
+
+    ''' <summary>
+    ''' Connects the topic given as comma-separated strings; returns its id and first value.
+    ''' </summary>
+    Friend Function Connect(topic As String, ByRef value As Object) As Integer
+        Dim strings As Array = topic.Split(","c)
+        Dim id As Integer = NextTopicID
+        NextTopicID += 1
+        value = Server.ConnectData(id, strings, True)
+        Latest(id) = value
+        Return id
+    End Function
+
+    ''' <summary>
+    ''' Waits up to timeoutSeconds for the topic's value to satisfy the condition.
+    ''' </summary>
+    Friend Function WaitFor(id As Integer, condition As Func(Of Object, Boolean), Optional timeoutSeconds As Integer = 15) As Object
+        Dim deadline As Date = Date.Now.AddSeconds(timeoutSeconds)
+        Do While Date.Now < deadline
+            If Latest.ContainsKey(id) AndAlso condition(Latest(id)) Then Return Latest(id)
+            Signal.WaitOne(500)
+            Dim count As Integer
+            Dim data As Object(,) = CType(Server.RefreshData(count), Object(,))
+            For i As Integer = 0 To count - 1
+                Latest(CInt(data(0, i))) = data(1, i)
+            Next
+        Loop
+        Throw New TimeoutException("topic " & id)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Server.ServerTerminate()
+    End Sub
+End Class
