@@ -114,7 +114,7 @@ Friend NotInheritable Class JsonHelper
         Return output
     End Function
 
-    Public Shared Function GetJsonList(json As Object, paths As Object()) As IList(Of Object)
+    Public Shared Function GetJsonList(json As Object, ParamArray paths As Object()) As IList(Of Object)
         Dim data = GetJsonObject(json, paths)
         Return TryCast(data, IList(Of Object))
     End Function
@@ -132,7 +132,7 @@ Friend NotInheritable Class JsonHelper
     ''' Nothing on a missing key, an index past the end, a Nothing node, or a scalar reached before
     ''' the path ends. An empty path returns json itself.
     ''' </summary>
-    Public Shared Function GetJsonObject(json As Object, paths As Object()) As Object
+    Public Shared Function GetJsonObject(json As Object, ParamArray paths As Object()) As Object
         Dim data As Object = json
 
         For Each path As Object In paths

@@ -11,10 +11,10 @@ Public Class YahooFinanceKeyStatistics
     ''' <summary>
     ''' Settings are not used.
     ''' </summary>
-    Public Sub Initialize(settings As IDictionary(Of String, Object)) Implements IDataProvider.Initialize
+    Public Sub Initialize(settings As IDictionary(Of String, Object)) Implements IDataProvider2.Initialize
     End Sub
 
-    Public Sub GetSynonyms(synonyms As IDictionary(Of String, String)) Implements IDataProvider2.GetSynonyms
+    Public Sub GetSynonyms(synonyms As IDictionary(Of String, String)) Implements IDataProvider3.GetSynonyms
         ' A missing dictionary is ignored rather than raising an error.
         If synonyms Is Nothing Then
             Return

@@ -50,6 +50,36 @@ Friend Class RtdHost
         Throw New TimeoutException("topic " & id)
     End Function
 
+    ''' <summary>
+    ''' Connects the topic and waits until it shows the expected value.
+    ''' </summary>
+    Friend Sub Expect(topic As String, expected As Object)
+        Dim value As Object = Nothing
+        Dim id As Integer = Connect(topic, value)
+        Try
+            WaitFor(id, Function(v) Object.Equals(v, expected), 10)
+        Catch ex As TimeoutException
+            Throw New Xunit.Sdk.XunitException(String.Format("{0}: expected {1}, got {2}", topic, expected, Latest(id)))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Writes a response file into the server's data cache, as a download would.
+    ''' </summary>
+    Friend Shared Sub WriteCache(fileName As String, text As String)
+        RtdConfiguration.LoadConfiguration()
+        IO.File.WriteAllText(IO.Path.Combine(RtdConfiguration.DataCacheDirectory, fileName), text)
+    End Sub
+
+    ''' <summary>
+    ''' Runs a plug-in's parser on the text as the server does, returning its code and values.
+    ''' </summary>
+    Friend Shared Function Parse(provider As IDataProvider, text As String, values As IDictionary(Of String, Object), ParamArray keys As String()) As Integer
+        Dim fileName As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".json")
+        IO.File.WriteAllText(fileName, text)
+        Return provider.GetDataFromFile(New List(Of String)(keys), values, fileName)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.ServerTerminate()
     End Sub

@@ -347,28 +347,28 @@ Public MustInherit Class YahooFinanceHistoricalBase
   End Function
 
   Friend Shared Sub ParseHistoricalPrices(content As String, table As List(Of IDictionary(Of String, Object)))
-    ParseHistoricalPrices(Galtario.Parsers.JsonHelper.ParseJson(content, AddressOf Galtario.Parsers.JsonHelper.GetJsonFinanceTypedValue), table)
+    ParseHistoricalPrices(JsonHelper.ParseJson(content, AddressOf JsonHelper.GetJsonFinanceTypedValue), table)
   End Sub
 
   Friend Shared Sub ParseHistoricalPrices(json As Object, table As List(Of IDictionary(Of String, Object)))
-    Dim Timestamp As IList(Of Object) = Galtario.Parsers.JsonHelper.GetJsonList(json, "chart", "result", 0, "timestamp")
+    Dim Timestamp As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "timestamp")
     If Timestamp Is Nothing Then Return
 
-    Dim Open As IList(Of Object) = Galtario.Parsers.JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "open")
-    Dim High As IList(Of Object) = Galtario.Parsers.JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "high")
-    Dim Low As IList(Of Object) = Galtario.Parsers.JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "low")
-    Dim Close As IList(Of Object) = Galtario.Parsers.JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "close")
-    Dim Volume As IList(Of Object) = Galtario.Parsers.JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "volume")
+    Dim Open As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "open")
+    Dim High As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "high")
+    Dim Low As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "low")
+    Dim Close As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "close")
+    Dim Volume As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "volume")
     ' The adjusted column is read from the "unadjclose" series. When that series is absent, it
     ' repeats the close values.
-    Dim AdjClose As IList(Of Object) = Galtario.Parsers.JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "unadjclose", 0, "unadjclose")
+    Dim AdjClose As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "unadjclose", 0, "unadjclose")
     If AdjClose Is Nothing Then AdjClose = Close
 
     If Open IsNot Nothing Then
       ' Timestamps count seconds from the Unix epoch. Adding the service's gmtoffset gives
       ' exchange-local times.
       Dim dt As DateTime = #1/1/1970#
-      Dim gmtOffset As Object = Galtario.Parsers.JsonHelper.GetJsonObject(json, "chart", "result", 0, "meta", "gmtoffset")
+      Dim gmtOffset As Object = JsonHelper.GetJsonObject(json, "chart", "result", 0, "meta", "gmtoffset")
       If gmtOffset IsNot Nothing Then
         dt = dt.AddSeconds(CDbl(gmtOffset))
       End If
