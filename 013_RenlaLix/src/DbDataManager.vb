@@ -368,18 +368,17 @@ Class DbDataManager
     End Function
 
     ''' <summary>
-    ''' With no keys, returns the index's cached WhereSql or Nothing. Otherwise emits one condition
-    ''' per non-empty key, joined by AND. Placeholders are numbered by column position: keys ("A",
-    ''' "", "C") use 0 and 2.
+    ''' Without keys (Nothing), returns the index's cached WhereSql, else one condition on every
+    ''' index column; an empty key list gives Nothing. Otherwise emits one condition per non-empty
+    ''' key, joined by AND. Placeholders are numbered by column position: keys ("A", "", "C") use 0
+    ''' and 2.
     ''' </summary>
     Private Shared Function PrepareIndexWhereSql(ByVal database As dbDatabase, ByVal index As dbIndex,
         ByVal keys As IList(Of String)) As String
-        If keys Is Nothing OrElse keys.Count = 0 Then
-            If String.IsNullOrEmpty(index.WhereSql) Then
-                Return Nothing
-            Else
-                Return index.WhereSql
-            End If
+        If keys Is Nothing AndAlso Not String.IsNullOrEmpty(index.WhereSql) Then
+            Return index.WhereSql
+        ElseIf keys IsNot Nothing AndAlso keys.Count = 0 Then
+            Return Nothing
         End If
 
         Dim NameFormat As String = database.ServerInfo.ObjectNameFormat
@@ -414,12 +413,13 @@ Class DbDataManager
 
         command.Parameters.Clear()
 
-        If keys Is Nothing OrElse keys.Count = 0 Then
+        ' Without keys (Nothing) every index column gets its parameter.
+        If keys IsNot Nothing AndAlso keys.Count = 0 Then
             Exit Sub
         End If
 
         For i As Integer = 0 To index.Columns.Count - 1
-            If i < keys.Count AndAlso String.IsNullOrEmpty(keys(i)) Then Continue For
+            If keys IsNot Nothing AndAlso i < keys.Count AndAlso String.IsNullOrEmpty(keys(i)) Then Continue For
 
             Dim Column As dbColumn = index.Columns(i)
             Dim Parameter As DbParameter = command.CreateParameter()

@@ -54,7 +54,7 @@ Class RtdDbManager
             Return Nothing
         End If
         Dim ServerType As DbServerType = DbServerFinder.GetServerType(Configuration.ProviderName, Configuration.ConnectionString)
-        If ServerType = DbServerType.None OrElse ServerType = DbServerType.Unknown Then
+        If ServerType = DbServerType.NotInitialized OrElse ServerType = DbServerType.Unknown Then
             Return Nothing
         End If
 
@@ -205,9 +205,10 @@ Public Class RtdDbTableConfiguration
             tableConfiguration.DefaultSchema = ConfigurationHelper.GetString(Settings, "DefaultSchema", Nothing)
 
             Dim cs As ConnectionStringsSection = Config.ConnectionStrings
-            ' Only the first connection string whose ElementInformation.Source is set is used.
+            ' Only the first connection string that this file declares is used, not those that
+            ' machine.config hands down.
             For Each connectionString As ConnectionStringSettings In cs.ConnectionStrings
-                If Not String.IsNullOrEmpty(connectionString.ElementInformation.Source) Then
+                If connectionString.ElementInformation.IsPresent Then
                     tableConfiguration.ProviderName = connectionString.ProviderName
                     tableConfiguration.ConnectionString = connectionString.ConnectionString
                     Exit For

@@ -22,7 +22,7 @@ Public Class RtdServer
         RtdConfiguration.LoadConfiguration()
         If RtdConfiguration.TraceServer Then RtdTrace.TraceServerStart()
         Callback = CallbackObject
-        Manager = New RtdManager(New IRtdManagerExtension() {New RtdWebManager()})
+        Manager = New RtdManager(New IRtdManagerExtension() {New RtdWebManager(), New RtdDbManager()})
         Manager.ServerStart(AddressOf UpdateNotify)
         RefreshTimer = New Threading.Timer(AddressOf RefreshTables, Nothing, RtdConfiguration.RefreshTimerInterval, RtdConfiguration.RefreshTimerInterval)
         Return 1
