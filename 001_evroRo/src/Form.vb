@@ -542,7 +542,7 @@ Public NotInheritable Class AppHelp
       ' //   "path\)basefilename - en.chm"
       ' //     "path\)basefilename.chm"
 
-      For Each dir In New String() {path + "\help", path}
+      For Each dir As String In New String() {path + "\help", path}
          For Each postfix2 In postFix
             If (IO.File.Exists(dir + "\" + baseFileName + postfix2 + ".chm")) Then
                Return dir + "\" + baseFileName + postfix2 + ".chm"

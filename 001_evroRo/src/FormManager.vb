@@ -146,7 +146,9 @@ Public Class FormManager
         Me.TableConnections.DataSource = Configurations
 
         For Each column As DataGridViewColumn In Me.TableConnections.Columns
-            column.Width = column.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, False)
+            ' A column never shrinks below its designer width: Mono's GetPreferredWidth gives the
+            ' minimum width of 5 whatever the cells hold.
+            column.Width = Math.Max(column.Width, column.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, False))
         Next
 
         ' Setup the LoadOnSaturday combobox column with our list & text/value options: 

@@ -1,0 +1,6 @@
+''' <summary>
+''' The renderer of the main form's tool strip.
+''' </summary>
+Friend Class CustomToolStripProfessionalRenderer
+    Inherits ToolStripProfessionalRenderer
+End Class
