@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Deletes the files of the RTD server's data cache that match the optional file mask (all files
 ''' when none is given): CleanDataCache.exe [mask]

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' Reads values from a saved Yahoo Finance key statistics page: the name and value cells of each
 ''' table row, and the special values that stand outside the tables.

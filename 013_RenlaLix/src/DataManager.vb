@@ -1,6 +1,3 @@
-Imports System.ComponentModel
-Imports System.Threading
-
 ''' <summary>
 ''' Loads the tables queued by Add, one after another, on one background worker that waits for
 ''' the next table while the queue is empty.

@@ -1,7 +1,3 @@
-Imports System.Data
-Imports System.Data.Common
-Imports System.Globalization
-
 ''' <summary>
 ''' Opens a connection through the ADO.NET provider factory for each batch of commands.
 ''' </summary>

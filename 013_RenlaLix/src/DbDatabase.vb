@@ -1,6 +1,3 @@
-Imports System.Data
-Imports System.Data.Common
-
 ''' <summary>
 ''' A database's tables with their columns and their primary-key and unique indexes, read once
 ''' through the ADO.NET provider that the configuration names.

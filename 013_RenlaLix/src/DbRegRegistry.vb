@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 ''' <summary>
 ''' The product code that the user entered, kept in the current user's registry.
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' Excel's worksheet error values, as Excel's own CVErr makes them.
 ''' </summary>

@@ -1,6 +1,3 @@
-Imports System.Runtime.InteropServices
-Imports Microsoft.Office.Interop.Excel
-
 ''' <summary>
 ''' The RTD server that Excel creates by its ProgId. It hands each topic to RtdManager, refreshes
 ''' the tables on a timer and tells Excel through the callback when new values wait.

@@ -1,5 +1,3 @@
-Imports System.Text
-
 Public Class CleanDataCacheTests
     Public Enum RunMode
         <ParameterCount(1, 1)> Clean

@@ -1,5 +1,3 @@
-Imports MySqlConnector
-
 ''' <summary>
 ''' Database tables through RtdServer, on the sample database (013_RenlaLix/db/SampleDb.sql) that
 ''' DataProviders/SampleDb.config names.

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Runtime.InteropServices
-
 Public Class RtdServerTests
     Private Shared ReadOnly IsNumber As Func(Of Object, Boolean) = Function(v) TypeOf v Is Double OrElse TypeOf v Is Integer
 

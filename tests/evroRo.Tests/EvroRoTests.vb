@@ -1,7 +1,3 @@
-Imports System.Data
-Imports System.Globalization
-Imports Microsoft.Win32
-
 ''' <summary>
 ''' The settings editor's jobs on its own code; the forms need a display (Xvfb).
 ''' </summary>
