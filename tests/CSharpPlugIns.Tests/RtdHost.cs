@@ -19,6 +19,9 @@ namespace RenlaLix.Tests
         private readonly Dictionary<int, object> Latest = new Dictionary<int, object>();
         private int NextTopicID;
 
+        /// <summary>The server under test keeps its data cache in a LocalApplicationData of the test run's own.</summary>
+        static RtdHost() { Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())); }
+
         internal RtdHost() { Server.ServerStart(this); }
 
         public void UpdateNotify() { Signal.Set(); }

@@ -40,15 +40,18 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub MissingTableAndBadConnection()
-        RtdConfiguration.LoadConfiguration()
-        IO.File.WriteAllText(IO.Path.Combine(RtdConfiguration.DataProviderDirectory, "BadDb.config"),
-            IO.File.ReadAllText(IO.Path.Combine(RtdConfiguration.DataProviderDirectory, "SampleDb.config")).Replace("Database=renlalix", "Database=renlalix_missing"))
         Using host As New RtdHost
-            host.Expect("SampleDb,NO_SUCH_TABLE,1,rtd_LastError", -110)
-            host.Expect("BadDb,TEST_QUOTE,IBM,2026-12-14,rtd_LastError", -100)
-            Dim message As Object = Nothing
-            host.Connect("BadDb,TEST_QUOTE,IBM,2026-12-14,rtd_LastMessage", message)
-            Assert.Contains("Access denied", CStr(message))
+            Dim badDb As String = IO.Path.Combine(RtdConfiguration.DataProviderDirectory, "BadDb.config")
+            IO.File.WriteAllText(badDb, IO.File.ReadAllText(IO.Path.Combine(RtdConfiguration.DataProviderDirectory, "SampleDb.config")).Replace("Database=renlalix", "Database=renlalix_missing"))
+            Try
+                host.Expect("SampleDb,NO_SUCH_TABLE,1,rtd_LastError", -110)
+                host.Expect("BadDb,TEST_QUOTE,IBM,2026-12-14,rtd_LastError", -100)
+                Dim message As Object = Nothing
+                host.Connect("BadDb,TEST_QUOTE,IBM,2026-12-14,rtd_LastMessage", message)
+                Assert.Contains("Access denied", CStr(message))
+            Finally
+                IO.File.Delete(badDb)
+            End Try
         End Using
     End Sub
 End Class

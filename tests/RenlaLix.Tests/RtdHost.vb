@@ -13,6 +13,13 @@ Friend Class RtdHost
     ''' <summary>The last value that each topic received.</summary>
     Friend ReadOnly Latest As New Dictionary(Of Integer, Object)
 
+    ''' <summary>
+    ''' The server under test keeps its data cache in a LocalApplicationData of the test run's own.
+    ''' </summary>
+    Shared Sub New()
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()))
+    End Sub
+
     Friend Sub New()
         Server.ServerStart(Me)
     End Sub

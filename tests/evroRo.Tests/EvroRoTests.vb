@@ -3,6 +3,13 @@
 ''' </summary>
 <Collection("evroRo")>
 Public Class EvroRoTests
+    ''' <summary>
+    ''' The forms keep their settings in a LocalApplicationData of the test run's own.
+    ''' </summary>
+    Shared Sub New()
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", NewFolder())
+    End Sub
+
     Private Shared Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
@@ -63,7 +70,13 @@ Public Class EvroRoTests
             Assert.Equal("ru-RU", FormManager.GetAppCulture().Name)
             Assert.Equal("ru-RU", FormManager.DisplayLanguage)
         Finally
-            If saved IsNot Nothing Then FormManager.DisplayLanguage = saved
+            If saved IsNot Nothing Then
+                FormManager.DisplayLanguage = saved
+            Else
+                Using key = Registry.CurrentUser.OpenSubKey(keyName, True)
+                    key.DeleteValue("DisplayLanguage", False)
+                End Using
+            End If
         End Try
     End Sub
 
