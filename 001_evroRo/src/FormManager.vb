@@ -143,14 +143,8 @@ Public Class FormManager
             OpenFileDialog1.InitialDirectory = Environment.CurrentDirectory
         End If
 
-        Me.TableConnections.DataSource = Configurations
-
-        For Each column As DataGridViewColumn In Me.TableConnections.Columns
-            ' A column never shrinks below its designer width: Mono's GetPreferredWidth gives the
-            ' minimum width of 5 whatever the cells hold.
-            column.Width = Math.Max(column.Width, column.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, False))
-        Next
-
+        ' The combobox columns are set up before the grid makes its rows: Mono hands a column's
+        ' DataSource only to rows made after it is set.
         ' Setup the LoadOnSaturday combobox column with our list & text/value options: 
         ColumnLoadOnSaturday.DataSource = LoadOnValues
         ColumnLoadOnSaturday.DisplayMember = "Name"
@@ -160,6 +154,14 @@ Public Class FormManager
         ColumnLoadOnSunday.DataSource = LoadOnValues
         ColumnLoadOnSunday.DisplayMember = "Name"
         ColumnLoadOnSunday.ValueMember = "LoadOption"
+
+        Me.TableConnections.DataSource = Configurations
+
+        For Each column As DataGridViewColumn In Me.TableConnections.Columns
+            ' A column never shrinks below its designer width: Mono's GetPreferredWidth gives the
+            ' minimum width of 5 whatever the cells hold.
+            column.Width = Math.Max(column.Width, column.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, False))
+        Next
 
         LoadLanguage()
         UpdateControls()
@@ -369,7 +371,8 @@ Public Class FormManager
         Try
             Dim cm As CurrencyManager = CType(Me.TableConnections.BindingContext(Me.TableConnections.DataSource), CurrencyManager)
             ' This pushes the value of the cell being edited into its DataRow, so that row shows
-            ' as Modified in the loop below.
+            ' as Modified in the loop below. Mono's grid leaves its edit only by EndEdit.
+            Me.TableConnections.EndEdit()
             cm.EndCurrentEdit()
         Catch ex As Exception
         End Try
@@ -513,6 +516,21 @@ Public Class FormManager
 
     Private Sub TableConnections_EditingControlShowing(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewEditingControlShowingEventArgs) Handles TableConnections.EditingControlShowing
         UpdateControls()
+        ' Mono's combobox editing control does not mark the cell dirty, and Mono commits its text
+        ' instead of its value, so a chosen item's value is handed to the cell and the edit ends
+        ' there. The grid may reuse the control, so the handler is added only once.
+        Dim comboBox As ComboBox = TryCast(e.Control, ComboBox)
+        If comboBox IsNot Nothing Then
+            RemoveHandler comboBox.SelectionChangeCommitted, AddressOf EditingComboBox_SelectionChangeCommitted
+            AddHandler comboBox.SelectionChangeCommitted, AddressOf EditingComboBox_SelectionChangeCommitted
+        End If
+    End Sub
+
+    Private Sub EditingComboBox_SelectionChangeCommitted(ByVal sender As Object, ByVal e As EventArgs)
+        ' A list of plain items, such as AuthProvider's, has no values: the item is the value.
+        Dim comboBox As ComboBox = DirectCast(sender, ComboBox)
+        Me.TableConnections.CurrentCell.Value = If(comboBox.SelectedValue, comboBox.SelectedItem)
+        Me.TableConnections.CancelEdit()
     End Sub
 
     Private Sub TableConnections_CellEndEdit(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles TableConnections.CellEndEdit
@@ -522,6 +540,10 @@ Public Class FormManager
     Private Sub TableConnections_DataError(ByVal sender As Object, ByVal e As DataGridViewDataErrorEventArgs) Handles TableConnections.DataError
         Select Case e.Context
             Case DataGridViewDataErrorContexts.Commit
+                ' Mono cannot commit a combobox's text; a chosen value is in the cell already.
+                If TypeOf Me.TableConnections.EditingControl Is ComboBox Then
+                    Me.TableConnections.CancelEdit()
+                End If
                 ' Only key and null violations raised on commit are shown and swallowed; other
                 ' errors keep the grid's default handling.
                 If TypeOf e.Exception Is ConstraintException OrElse TypeOf e.Exception Is NoNullAllowedException Then

@@ -3,11 +3,26 @@
 ''' </summary>
 <Collection("evroRo")>
 Public Class EvroRoTests
+    Private Const KeyName As String = "Software\Galtario\evroRo\3.0"
+
     ''' <summary>
     ''' The forms keep their settings in a LocalApplicationData of the test run's own.
     ''' </summary>
     Shared Sub New()
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", NewFolder())
+    End Sub
+
+    ''' <summary>
+    ''' Puts the user's DisplayLanguage back, or deletes the value when the user had none.
+    ''' </summary>
+    Private Shared Sub RestoreDisplayLanguage(saved As String)
+        If saved IsNot Nothing Then
+            FormManager.DisplayLanguage = saved
+        Else
+            Using key = Registry.CurrentUser.OpenSubKey(KeyName, True)
+                key.DeleteValue("DisplayLanguage", False)
+            End Using
+        End If
     End Sub
 
     Private Shared Function NewFolder() As String
@@ -40,6 +55,38 @@ Public Class EvroRoTests
     End Sub
 
     <Fact>
+    Public Sub LoadOnChoiceOfAFileOpenedAtLoadIsSaved()
+        Dim fileName As String = Path.Combine(NewFolder(), "Quotes.dll.config")
+        File.WriteAllText(fileName, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings><add key=""LoadOnSaturday"" value=""1"" /></appSettings></configuration>")
+        Dim saved As String = FormManager.DisplayLanguage
+        Try
+            Using form As New FormManager
+                ' The file is opened where Load opens the command line's files, before the grid is bound.
+                AddHandler form.LoadOnValues.ListChanged, Sub(sender, e)
+                                                              If form.LoadOnValues.Count = 3 Then form.OpenConfigurationFile(fileName, form.Configurations)
+                                                          End Sub
+                form.Show()
+                Dim grid As DataGridView = form.TableConnections
+                grid.CurrentCell = grid(form.ColumnLoadOnSaturday.Index, 0)
+                grid.BeginEdit(True)
+                Dim comboBox As ComboBox = DirectCast(grid.EditingControl, ComboBox)
+                Assert.Equal({"Yes", "Once", "No"}, comboBox.Items.Cast(Of Object).Select(Function(item) comboBox.GetItemText(item)))
+
+                ' "No" is picked as the mouse picks it, then the cell is edited again and left as it is.
+                comboBox.SelectedIndex = 2
+                GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(comboBox, {EventArgs.Empty})
+                grid.BeginEdit(True)
+                form.MenuItemFileSave.PerformClick()
+                Assert.Null(grid.EditingControl)
+                grid.CurrentCell = grid(form.ColumnName.Index, 0)
+            End Using
+        Finally
+            RestoreDisplayLanguage(saved)
+        End Try
+        Assert.Contains("<add key=""LoadOnSaturday"" value=""2"" />", File.ReadAllText(fileName))
+    End Sub
+
+    <Fact>
     Public Sub ClipboardTextOfRows()
         Dim columnCount As Integer = 0
         Dim rows = FormManager.ParseClipboardText("a" & vbTab & "b" & vbCrLf & vbCrLf & "c", columnCount)
@@ -59,24 +106,17 @@ Public Class EvroRoTests
 
     <Fact>
     Public Sub AppCultureTakesTheRegistryThenAppCulture()
-        Dim keyName As String = "Software\Galtario\evroRo\3.0"
         Dim saved As String = FormManager.DisplayLanguage
         Try
             FormManager.DisplayLanguage = "it-IT"
             Assert.Equal("it-IT", FormManager.GetAppCulture().Name)
-            Using key = Registry.CurrentUser.OpenSubKey(keyName, True)
+            Using key = Registry.CurrentUser.OpenSubKey(KeyName, True)
                 key.DeleteValue("DisplayLanguage")
             End Using
             Assert.Equal("ru-RU", FormManager.GetAppCulture().Name)
             Assert.Equal("ru-RU", FormManager.DisplayLanguage)
         Finally
-            If saved IsNot Nothing Then
-                FormManager.DisplayLanguage = saved
-            Else
-                Using key = Registry.CurrentUser.OpenSubKey(keyName, True)
-                    key.DeleteValue("DisplayLanguage", False)
-                End Using
-            End If
+            RestoreDisplayLanguage(saved)
         End Try
     End Sub
 
