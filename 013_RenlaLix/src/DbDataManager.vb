@@ -297,26 +297,27 @@ Class DbDataManager
         End If
 
         ' The values come from DatabaseKeys, converted when the index was assigned. Empty keys
-        ' bind nothing.
+        ' bind nothing, and have no parameter, so the others are bound by their names.
         For i As Integer = 0 To row.Keys.Count - 1
             If Not String.IsNullOrEmpty(row.Keys(i)) Then
                 Dim Value As Object = row.DatabaseKeys(i)
+                Dim ParameterName As String = String.Format(Globalization.CultureInfo.InvariantCulture, "@P{0}", i)
                 ' These formats must match the TO_DATE masks in PrepareIndexWhereSql: "yyyyMMdd"
                 ' pairs with 'YYYYMMDD', and "yyyyMMdd HH:mm:ss" pairs with 'YYYYMMDD HH24:MI:SS'.
                 If UseInt64PK Then
                     Select Case row.DatabaseIndex.Columns(i).DbType
                         Case DbType.Date
-                            command.Parameters(i).DbType = DbType.String
-                            command.Parameters(i).Value = CDate(Value).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
+                            command.Parameters(ParameterName).DbType = DbType.String
+                            command.Parameters(ParameterName).Value = CDate(Value).ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
                             Continue For
                         Case DbType.DateTime, DbType.DateTime2
-                            command.Parameters(i).DbType = DbType.String
-                            command.Parameters(i).Value = CDate(Value).ToString("yyyyMMdd HH\:mm\:ss", Globalization.CultureInfo.InvariantCulture)
+                            command.Parameters(ParameterName).DbType = DbType.String
+                            command.Parameters(ParameterName).Value = CDate(Value).ToString("yyyyMMdd HH\:mm\:ss", Globalization.CultureInfo.InvariantCulture)
                             Continue For
                     End Select
                 End If
-                If i < command.Parameters.Count Then
-                    command.Parameters(i).Value = Value
+                If command.Parameters.Contains(ParameterName) Then
+                    command.Parameters(ParameterName).Value = Value
                 End If
             End If
         Next

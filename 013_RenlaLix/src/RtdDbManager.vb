@@ -186,6 +186,8 @@ Public Class RtdDbTableConfiguration
     ''' swallowed, and values read before the error are kept.
     ''' </summary>
     Friend Shared Sub LoadTableConfiguration(ByVal tableConfiguration As RtdDbTableConfiguration, ByVal tableName As String)
+        ' A table name names a file in the data provider directory, never a path out of it.
+        If tableName.IndexOfAny(New Char() {"/"c, "\"c, ":"c}) >= 0 Then Return
         If IO.File.Exists(IO.Path.Combine(RtdConfiguration.DataProviderDirectory, tableName & ".dll")) Then
             Return
         End If

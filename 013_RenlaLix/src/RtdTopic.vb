@@ -34,9 +34,9 @@ Friend Class RtdTopic
         End If
         value = Row.GetData(Me.Column.Name)
 
-        ' Errors are passed on without replacing LastValue, so the value from before the error
-        ' stays as the baseline.
+        ' An error becomes the baseline, so a value that returns after it is passed on again.
         If TypeOf value Is Runtime.InteropServices.ErrorWrapper Then
+            LastValue = value
             reason = 4
             Return True
         End If

@@ -150,7 +150,7 @@ Public NotInheritable Class RtdTrace
 
     Friend Shared Sub TraceSkippedDownload(ByVal tableName As String, ByVal rowId As String, _
                                            ByVal reason As String, ByVal lastError As Integer, ByVal lastMessage As String)
-        WriteLine("{0,-17} {1,-4} {2,-26} {3,-20} {4,-18} {5,-26} LastError: {6}", "DownloadRow", _
+        WriteLine("{0,-17} {1,-4} {2,-26} {3,-20} {4,-18} {5,-26} LastError: {6} {7}", "DownloadRow", _
             Nothing, tableName, rowId, Nothing, reason, lastError, lastMessage)
     End Sub
 

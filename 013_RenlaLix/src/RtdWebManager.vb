@@ -134,6 +134,9 @@ Public Class RtdWebTableConfiguration
     ''' <param name="tableName"></param>
     Friend Shared Sub LoadTableConfiguration(tableConfiguration As RtdWebTableConfiguration, ByVal tableName As String)
 
+        'A table name names a file in the data provider directory, never a path out of it
+        If tableName.IndexOfAny(New Char() {"/"c, "\"c, ":"c}) >= 0 Then Return
+
         'Attempt to load the data providers specifications
         'support both RtdTable.dll and a plain RtdTable name
         Dim configurationFile As String = System.IO.Path.Combine(RtdConfiguration.DataProviderDirectory, tableName & ".dll")
@@ -271,9 +274,9 @@ Friend Class RtdWebRow
         FileName = table.Configuration.DataProvider.GetDataKey(Me.Keys)
         If String.IsNullOrEmpty(FileName) Then Return
 
-        'Name the file that caches the data
+        'Name the file that caches the data, a file name without folders
         FileName = table.TableName & "." & String.Join("",
-                    FileName.Split(System.IO.Path.GetInvalidPathChars)).Replace(":", "")
+                    FileName.Split(System.IO.Path.GetInvalidFileNameChars)).Replace(":", "").Replace("\", "")
 
         table.DataManager.LoadFromCache(Me)
 

@@ -230,12 +230,15 @@ Friend Class WebDataManager
       row.LastError = provider.GetDataFromFile(row.Keys, values, tempFileName)
 
       ' The cache is replaced only when parsing succeeds and yields real values. A result
-      ' holding just the rtd_StaticValues marker and at most one other key counts as no data.
+      ' holding just the rtd_StaticValues marker and at most one other key counts as no data,
+      ' an error (-1) like an empty one.
       If row.LastError <> 0 Then
         row.LastMessage = "Data file parse error"
       ElseIf values.Count = 0 Then
+        row.LastError = -1
         row.LastMessage = "Data file has no values"
       ElseIf values.ContainsKey("rtd_StaticValues") AndAlso values.Count < 3 Then
+        row.LastError = -1
         row.LastMessage = "Data file has no specified data"
       Else
         ' Move temporary file to cache file
@@ -302,7 +305,10 @@ Friend Class WebDataManager
         If webExc.Status = WebExceptionStatus.ProtocolError Then
           webResponse = DirectCast(webExc.Response, HttpWebResponse)
           message = webExc.Message
-          Return CInt(webResponse.StatusCode)
+          ' Closing the error response frees its connection for the next request.
+          Using webResponse
+            Return CInt(webResponse.StatusCode)
+          End Using
         Else
           message = webExc.Message
           Return CInt(webExc.Status)
@@ -322,12 +328,13 @@ Friend Class WebDataManager
         End Using
       End If
 
-      ' Up to five write attempts 100 ms apart, for a target file that is briefly locked.
+      ' Up to five write attempts 100 ms apart, for a target file that is briefly locked; the
+      ' last failure is reported as -3.
       For i As Integer = 0 To 4
         Try
           IO.File.WriteAllText(fileName, responseText)
           Exit For
-        Catch IOExc As IOException
+        Catch IOExc As IOException When i < 4
           Thread.Sleep(100)
         End Try
       Next
@@ -346,6 +353,13 @@ Friend Class WebDataManager
       webResponseStatusCode = -3
     Catch NotSupportedExc As NotSupportedException
       message = NotSupportedExc.Message
+      webResponseStatusCode = -3
+    Catch IOExc As IOException
+      message = IOExc.Message
+      webResponseStatusCode = -3
+    Catch ArgumentExc As ArgumentException
+      ' An unknown charset name
+      message = ArgumentExc.Message
       webResponseStatusCode = -3
     End Try
 

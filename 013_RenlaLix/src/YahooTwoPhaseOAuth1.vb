@@ -351,7 +351,11 @@ Friend NotInheritable Class OAuthBase
 
         Dim encodedParams As String() = signatureBase.ToString().Split(New Char() {"&"c})
 
-        Array.Sort(encodedParams)
+        ' The protocol sorts by name, then by value, in byte order.
+        Array.Sort(encodedParams, Function(x As String, y As String)
+                                      Dim byName As Integer = String.CompareOrdinal(x.Split("="c)(0), y.Split("="c)(0))
+                                      Return If(byName <> 0, byName, String.CompareOrdinal(x, y))
+                                  End Function)
 
         normalizedParameters = String.Join("&", encodedParams)
 

@@ -34,6 +34,7 @@ Public Class DatabaseTests
     Public Sub EmptyKeyReadsTheMaxAndNamesGoWithoutUnderscores()
         Using host As New RtdHost
             host.Expect("SampleDb,TEST_QUOTE,MSFT,,VOLUME", 2000)
+            host.Expect("SampleDb,TEST_QUOTE,,2026-12-11,VOLUME", 1000)
             host.Expect("SampleDb,TESTQUOTE,MSFT,2026-12-11,LASTPRICE", 100D)
         End Using
     End Sub

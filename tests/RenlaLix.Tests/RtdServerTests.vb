@@ -69,6 +69,9 @@ Public Class RtdServerTests
             Dim value As Object = Nothing
             host.Connect("NoSuchTable,MSFT,Bid", value)
             Assert.Equal(&H800A07FA, DirectCast(value, ErrorWrapper).ErrorCode)
+            ' A table name is no path, even to a plug-in that exists.
+            host.Connect("../DataProviders/TestDataProvider,MSFT,Bid", value)
+            Assert.IsType(Of ErrorWrapper)(value)
 
             Dim id = host.Connect("TestDataProvider,MSFT,Version", value)
             Dim last = CInt(host.WaitFor(id, IsNumber))
@@ -80,34 +83,74 @@ Public Class RtdServerTests
     End Sub
 
     <Fact>
-    Public Sub DownloadDataWritesTheFileOr404()
-        Dim port As Integer = New Random().Next(20000, 60000)
-        Dim prefix As String = "http://127.0.0.1:" & port & "/"
+    Public Sub ValueAfterAnErrorIsPassedOnEvenWhenItWasTheOneBefore()
+        Dim row As New RtdDbRow(New RtdDbTable("T"), "R", New String() {"A"})
+        Dim topic As New RtdTopic(row, New RtdDbColumn("Close"), True)
+        Dim value As Object = Nothing, time As Date, reason As Integer
+        Dim withClose As New Dictionary(Of String, Object) From {{"Close", 1.5}}
+        row.Update(withClose, Date.Now.AddSeconds(1))
+        Assert.True(topic.HasNewData(value, time, time, reason))
+        row.Update(New Dictionary(Of String, Object) From {{"Open", 1.0}}, Date.Now.AddSeconds(2))
+        Assert.True(topic.HasNewData(value, time, time, reason))
+        Assert.IsType(Of ErrorWrapper)(value)
+        row.Update(withClose, Date.Now.AddSeconds(3))
+        Assert.True(topic.HasNewData(value, time, time, reason))
+        Assert.Equal(1.5, value)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the test on a listener of its own that answers each request with the next body:
+    ''' /missing with 404, /charset with a charset that no encoding has.
+    ''' </summary>
+    Private Shared Sub Serve(test As Action(Of String), ParamArray bodies As String())
+        Dim prefix As String = "http://127.0.0.1:" & New Random().Next(20000, 60000) & "/"
         Using listener As New HttpListener
             listener.Prefixes.Add(prefix)
             listener.Start()
-            Dim serve = Threading.Tasks.Task.Run(
+            Dim serving = Threading.Tasks.Task.Run(
                 Sub()
-                    For i As Integer = 1 To 2
+                    For Each answer In bodies
                         Dim context = listener.GetContext()
-                        Dim body = Text.Encoding.UTF8.GetBytes("<quote>MSFT</quote>")
-                        If context.Request.Url.AbsolutePath <> "/ok" Then context.Response.StatusCode = 404
+                        Dim body = Text.Encoding.UTF8.GetBytes(answer)
+                        Select Case context.Request.Url.AbsolutePath
+                            Case "/missing" : context.Response.StatusCode = 404
+                            Case "/charset" : context.Response.ContentType = "text/xml; charset=nosuch"
+                        End Select
                         context.Response.OutputStream.Write(body, 0, body.Length)
                         context.Response.Close()
                     Next
                 End Sub)
-            Dim fileName As String = IO.Path.GetTempFileName()
-            Dim message As String = Nothing
-            Assert.Equal(0, WebDataManager.DownloadData(prefix & "ok", False, fileName, message))
-            Assert.Equal("<quote>MSFT</quote>", IO.File.ReadAllText(fileName))
-            Assert.Equal(404, WebDataManager.DownloadData(prefix & "missing", False, fileName, message))
-            serve.Wait(5000)
+            test(prefix)
+            serving.Wait(5000)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DownloadDataWritesTheFileOr404()
+        Serve(Sub(prefix)
+                  Dim fileName As String = IO.Path.GetTempFileName()
+                  Dim message As String = Nothing
+                  Assert.Equal(0, WebDataManager.DownloadData(prefix & "ok", False, fileName, message))
+                  Assert.Equal("<quote>MSFT</quote>", IO.File.ReadAllText(fileName))
+                  Assert.Equal(404, WebDataManager.DownloadData(prefix & "missing", False, fileName, message))
+                  Assert.Equal(-3, WebDataManager.DownloadData(prefix & "charset", False, fileName, message))
+              End Sub, "<quote>MSFT</quote>", "<quote>MSFT</quote>", "<quote>MSFT</quote>")
+    End Sub
+
+    <Fact>
+    Public Sub DownloadWithoutDataIsAnError()
+        Using host As New RtdHost, manager As New WebDataManager(Nothing)
+            Dim table As New RtdWebTable("YahooFinanceIndustry") With {
+                .Configuration = New RtdWebTableConfiguration("YahooFinanceIndustry"), .DataManager = manager}
+            Dim row As New RtdWebRow(table, "MSFT", New String() {"MSFT"})
+            Serve(Sub(prefix) WebDataManager.DownloadFile(row, prefix, IO.Path.GetTempFileName(), Date.Now, New Dictionary(Of String, Object)), "{}")
+            Assert.Equal(-1, row.LastError)
         End Using
     End Sub
 
     <Fact>
     Public Sub OAuthSignatureMatchesItsBaseString()
-        Dim request = DirectCast(WebRequest.Create("http://example.com/v1/quote?s=MSFT&f=x"), HttpWebRequest)
+        Dim request = DirectCast(WebRequest.Create("http://example.com/v1/quote?s=MSFT&f=x&Z=1"), HttpWebRequest)
         Assert.True(YahooTwoPhaseOAuth1.SetRequestAuth(request, "key", "secret"))
         Dim header As String = request.Headers("Authorization")
         Dim fields As New Dictionary(Of String, String)
@@ -115,7 +158,7 @@ Public Class RtdServerTests
             Dim pair = part.Split(New Char() {"="c}, 2)
             fields(pair(0)) = Uri.UnescapeDataString(pair(1).Trim(""""c))
         Next
-        Dim parameters As String = String.Join("&", New String() {"f=x", "oauth_consumer_key=key",
+        Dim parameters As String = String.Join("&", New String() {"Z=1", "f=x", "oauth_consumer_key=key",
             "oauth_nonce=" & fields("oauth_nonce"), "oauth_signature_method=HMAC-SHA1",
             "oauth_timestamp=" & fields("oauth_timestamp"), "oauth_token=", "oauth_version=1.0", "s=MSFT"})
         Dim baseString As String = "GET&" & Uri.EscapeDataString("http://example.com/v1/quote") & "&" & Uri.EscapeDataString(parameters)
