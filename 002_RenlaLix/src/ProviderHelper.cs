@@ -245,7 +245,7 @@ internal class ProviderHelper
             return null;
 
         double d = 0;
-        if (double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out d))
+        if (double.TryParse(value, NumberStyles.Number | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out d))
         {
             return d;
         }
@@ -253,7 +253,7 @@ internal class ProviderHelper
         {
             // The fallback strips percent signs and divides by 100, so "3.5%" gives 0.035. Any
             // other unparsable text is returned unchanged.
-            if (double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, out d))
+            if (double.TryParse(value.Replace("%", ""), NumberStyles.Number | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out d))
             {
                 return d / 100;
             }

@@ -280,7 +280,7 @@ Public Class YahooFinanceFinancials
                         values(pair.Key) = New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(CType(value, Integer))
                     Case Else
                         Dim x As Double
-                        If Double.TryParse(CStr(value), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, x) Then
+                        If Double.TryParse(Convert.ToString(value, CultureInfo.InvariantCulture), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, x) Then
                             ' Amounts are scaled to thousands, so a raw 5250000 becomes 5250.
                             values(pair.Key) = x / 1000.0#
                         ElseIf "-".Equals(value) Then
@@ -297,7 +297,7 @@ Public Class YahooFinanceFinancials
         If values.Count < 2 Then Exit Sub
         For i As Integer = 0 To YahooFinanceFinancials.ColumnSynonyms.GetLength(0) - 1
             Select Case YahooFinanceFinancials.ColumnSynonyms(i, 0)
-                Case "EndDate"
+                Case "endDate"
                 Case Else
                     ' Every known key missing from the statement is set to 0, so each period
                     ' returns the same key set.
@@ -320,7 +320,7 @@ Public Class YahooFinanceFinancials
         While (i >= 0)
             If values_on AndAlso i > j + 1 Then val.Append(Trim(text.Substring(j + 1, i - j - 1)))
             ' Tags are told apart only by their first four characters, lower-cased.
-            Select Case text.Substring(i, 4).ToLowerInvariant()
+            Select Case Mid(text, i + 1, 4).ToLowerInvariant()
                 Case "<td ", "<td>", "<th ", "<th>"
                     val.Clear()
                     values_on = True
@@ -353,6 +353,8 @@ Public Class YahooFinanceFinancials
                     count = 0
             End Select
             j = text.IndexOf(">"c, i + 1)
+            ' A tag left open at the end of the text ends the read.
+            If j < 0 Then Exit While
             i = text.IndexOf("<"c, j + 1)
         End While
     End Sub

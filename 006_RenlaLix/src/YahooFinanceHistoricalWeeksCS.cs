@@ -152,9 +152,8 @@ namespace RenlaLix
                 result = null;
             else
             {
-                // The "TradingDay" test here is case-sensitive, while GetDataFromFile compares it
-                // ignoring case.
-                if (keys.Count <= 1 || (!String.Equals(keys[1], "TradingDay")))
+                // The "TradingDay" test ignores case, as in GetDataFromFile.
+                if (keys.Count <= 1 || (!String.Equals(keys[1], "TradingDay", StringComparison.OrdinalIgnoreCase)))
                     UpdateTradeDate(keys);
                 // The cache key depends only on the symbol, so every date and aggregate request
                 // for one ticker shares a single file.
@@ -477,9 +476,8 @@ namespace RenlaLix
                 var lows = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "low");
                 var closes = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "close");
                 var volumes = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "volume");
-                // This list is read but never stored; adjusted close is taken from the close list
-                // below.
-                var adjcloses = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "unadjclose", 0, "unadjclose");
+                // The adjusted close list; without it the close list stands in.
+                var adjcloses = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "adjclose", 0, "adjclose") ?? closes;
                 if (opens != null)
                 {
                     // Timestamps are seconds since the Unix epoch; adding the feed's gmtoffset
@@ -511,9 +509,7 @@ namespace RenlaLix
                                 }
                             }
                         }
-                        // The same close value is stored under both "close" and "adjClose", so
-                        // Change and AdjChange come out equal for every row built here.
-                        var tempDict = new Dictionary<String, Object>(StringComparer.OrdinalIgnoreCase) { { "date", stamp }, { "open", opens[n] }, { "high", highs[n] }, { "low", lows[n] }, { "close", closes[n] }, { "volume", volumes[n] }, { "adjClose", closes[n] } };
+                        var tempDict = new Dictionary<String, Object>(StringComparer.OrdinalIgnoreCase) { { "date", stamp }, { "open", opens[n] }, { "high", highs[n] }, { "low", lows[n] }, { "close", closes[n] }, { "volume", volumes[n] }, { "adjClose", adjcloses[n] } };
                         table.Add(tempDict);
                     }
                 }

@@ -184,13 +184,13 @@ Friend Class ProviderHelper
             Return Nothing
         End If
 
-        If Double.TryParse(value, NumberStyles.Number,
+        If Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent,
             CultureInfo.InvariantCulture, d) Then
             Return d
         End If
 
         ' Try ratio
-        If Double.TryParse(value.Replace("%", ""), NumberStyles.Float,
+        If Double.TryParse(value.Replace("%", ""), NumberStyles.Number Or NumberStyles.AllowExponent,
             CultureInfo.InvariantCulture, d) Then
             Return d / 100
         End If

@@ -82,8 +82,8 @@ Public Class YahooFinanceIndustry : Implements IDataProvider3
         If i < 0 Then Return Nothing
         i += term.Length
         ' The value starts one character past the term, skipping its opening quote, and stops
-        ' before the closing quote and comma, so "sector":"Tech", gives Tech.
-        Return text.Substring(i + 1, text.IndexOf(","c, i) - i - 2)
+        ' before the closing quote, so "sector":"Tech, Media", gives Tech, Media.
+        Return text.Substring(i + 1, text.IndexOf(""""c, i + 1) - i - 1)
     End Function
 
 #End Region

@@ -652,11 +652,11 @@ Friend Class ProviderHelper
             Return Nothing
         End If
 
-        If (Double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, d)) Then
+        If (Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, d)) Then
             Return d
         End If
 
-        If (Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, d)) Then
+        If (Double.TryParse(value.Replace("%", ""), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, d)) Then
             Return d / 100
         Else
             Return value

@@ -275,15 +275,14 @@ internal class ProviderHelper
         }
         else
         {
-            if (double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out number))
+            if (double.TryParse(value, NumberStyles.Number | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out number))
             {
                 result = number;
             }
             else
             {
-                // A second try for percent text: "1.5%" gives 0.015. NumberStyles.Float rejects
-                // thousands separators here.
-                if (double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, out number))
+                // A second try for percent text: "1.5%" gives 0.015.
+                if (double.TryParse(value.Replace("%", ""), NumberStyles.Number | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out number))
                 {
                     result = number / 100.0;
                 }

@@ -190,9 +190,9 @@ Friend Class ProviderHelper
         ' Empty text and the placeholders "N/A", "NaN" and "-" all become Nothing.
         If String.IsNullOrEmpty(value) OrElse String.Equals(value, "N/A", StringComparison.Ordinal) OrElse String.Equals(value, "NaN", StringComparison.Ordinal) OrElse String.Equals(value, "-", StringComparison.Ordinal) Then
             Return Nothing
-        ElseIf Double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, v) Then
+        ElseIf Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) Then
             Return v
-        ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, v) Then
+        ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) Then
             Return v / 100
         End If
         Return value

@@ -23,7 +23,7 @@ namespace RenlaLix.Tests
 
         static string ChartJson(string lastClose) =>
             "{\"chart\":{\"result\":[{\"meta\":{\"gmtoffset\":0},\"timestamp\":[1796947200,1797206400],\"indicators\":{\"quote\":[{\"open\":[99.0,101.0],\"high\":[101.0,106.0]," +
-            "\"low\":[98.0,100.0],\"close\":[100.0," + lastClose + "],\"volume\":[1000,2000]}]}}],\"error\":null}}";
+            "\"low\":[98.0,100.0],\"close\":[100.0," + lastClose + "],\"volume\":[1000,2000]}],\"adjclose\":[{\"adjclose\":[90.0,95.0]}]}}],\"error\":null}}";
 
         static string Contract(string code, string strike, string last, string openInterest) =>
             "{\"contractSymbol\":\"" + code + "\",\"strike\":" + strike + ",\"lastPrice\":" + last + ",\"change\":0.25,\"bid\":1.2,\"ask\":1.3,\"volume\":50,\"openInterest\":" + openInterest + ",\"impliedVolatility\":0.3}";
@@ -76,6 +76,15 @@ namespace RenlaLix.Tests
             Assert.Equal(1, values["rtd_StaticValues"]);
             Assert.DoesNotContain("JPYUSD", provider.GetDataUrl(eur));
 
+            // A miss after a hit is retried once more; a price may come in exponent notation.
+            string eurOnly = "<query><results>" + Quote("EURUSD=X", "1.1E0") + "</results></query>";
+            Assert.Equal(-10, RtdHost.Parse(provider, eurOnly, NewValues(), "GBPUSD=X"));
+            Assert.Equal(0, RtdHost.Parse(provider, CurrenciesXml, NewValues(), "GBPUSD=X"));
+            Assert.Equal(-10, RtdHost.Parse(provider, eurOnly, NewValues(), "GBPUSD=X"));
+            values = NewValues();
+            Assert.Equal(0, RtdHost.Parse(provider, eurOnly, values, "EURUSD=X"));
+            Assert.Equal(1.1, values["LastTradePriceOnly"]);
+
             Assert.Equal(-10, provider.GetDataFromFile(new List<string> { "EURUSD=X" }, NewValues(), Path.Combine(Path.GetTempPath(), "missing.xml")));
         }
 
@@ -101,6 +110,11 @@ namespace RenlaLix.Tests
             Assert.Equal(1500.0, values["AverageVolume"]);
             Assert.Equal(2, values["Day"]);
             Assert.Equal(new DateTime(2026, 12, 11), values["Date"]);
+
+            // The adjusted close comes from its own series.
+            values = NewValues();
+            Assert.Equal(0, RtdHost.Parse(provider, ChartJson("105.0"), values, "MSFT"));
+            Assert.Equal(95.0, values["AdjClose"]);
 
             values = NewValues();
             Assert.Equal(0, RtdHost.Parse(provider, ChartJson("105.0"), values, "MSFT", "TradingDay"));

@@ -16,7 +16,7 @@ Public Class VbPlugInTests
 
     Private Shared Function ChartJson(lastClose As Double) As String
         Return "{""chart"":{""result"":[{""meta"":{""gmtoffset"":0},""timestamp"":[1796947200,1797206400]," &
-            """indicators"":{""quote"":[{""open"":[99.0,101.0],""high"":[101.0,106.0],""low"":[98.0,100.0],""close"":[100.0," & lastClose.ToString("0.0", Globalization.CultureInfo.InvariantCulture) & "],""volume"":[1000,2000]}]," &
+            """indicators"":{""quote"":[{""open"":[99.0,101.0],""high"":[101.0,106.0],""low"":[98.0,100.0],""close"":[100.0," & lastClose.ToString("0.0", Globalization.CultureInfo.InvariantCulture) & "],""volume"":[1000,2000]}],""adjclose"":[{""adjclose"":[90.0,95.0]}]," &
             """unadjclose"":[{""unadjclose"":[100.0,105.0]}]}}],""error"":null}}"
     End Function
 
@@ -111,6 +111,11 @@ Public Class VbPlugInTests
         Assert.Equal(0, RtdHost.Parse(provider, ChartJson(105.0), values, "MSFT", "2026-12-12"))
         Assert.Equal(New Date(2026, 12, 11), values("PrevDate"))
 
+        ' The adjusted close comes from its own series.
+        values = NewValues()
+        Assert.Equal(0, RtdHost.Parse(provider, ChartJson(105.0), values, "MSFT"))
+        Assert.Equal(95.0, values("AdjClose"))
+
         Assert.Equal(-10, RtdHost.Parse(provider, "", NewValues(), "MSFT"))
     End Sub
 
@@ -145,15 +150,20 @@ Public Class VbPlugInTests
 
         ' A statement that is not in the file is a short read: the file goes, for a new download.
         Assert.Equal(-10, RtdHost.Parse(provider, StatementJson(5250000), NewValues(), "MSFT", "CF", "1"))
+
+        ' A page cut inside a tag is read up to the cut.
+        values = NewValues()
+        Assert.Equal(-10, RtdHost.Parse(provider, "<table><tr><td>Total Assets</td><td>1,000</td><td>900</td></tr><tr", values, "MSFT", "BS", "2"))
+        Assert.Equal(900, values("Total Assets"))
     End Sub
 
     <Fact>
     Public Sub IndustryServesTwoSymbols()
         RtdHost.WriteCache("YahooFinanceIndustry.MSFT.json", "{""quoteSummary"":{""result"":[{""assetProfile"":{""sector"":""Technology"",""industry"":""Software"",""fullTimeEmployees"":1}}]}}")
-        RtdHost.WriteCache("YahooFinanceIndustry.IBM.json", "{""quoteSummary"":{""result"":[{""assetProfile"":{""sector"":""Technology"",""industry"":""IT Services"",""fullTimeEmployees"":1}}]}}")
+        RtdHost.WriteCache("YahooFinanceIndustry.IBM.json", "{""quoteSummary"":{""result"":[{""assetProfile"":{""sector"":""Technology"",""industry"":""IT Services, Consulting""}}]}}")
         Using host As New RtdHost
             host.Expect("YahooFinanceIndustry,MSFT,Industry", "Software")
-            host.Expect("YahooFinanceIndustry,IBM,Industry", "IT Services")
+            host.Expect("YahooFinanceIndustry,IBM,Industry", "IT Services, Consulting")
             host.Expect("YahooFinanceIndustry,IBM,Sector", "Technology")
         End Using
     End Sub

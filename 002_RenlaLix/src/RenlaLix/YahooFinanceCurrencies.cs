@@ -152,6 +152,7 @@ namespace RenlaLix
             if (keys is null || keys.Count == 0 || string.IsNullOrEmpty(keys[0]))
                 return null;
 
+            string query;
             lock (SymbolsLock)
             {
                 if (string.IsNullOrEmpty(CurrencyQuery))
@@ -171,9 +172,10 @@ namespace RenlaLix
                     }
                     CurrencyQuery = q.ToString();
                 }
+                query = CurrencyQuery;
             }
             const string url = "http://query.yahooapis.com/v1/public/yql?q=select%20Symbol,Name,LastTradeDate,LastTradeTime,LastTradePriceOnly,Change,ChangeinPercent,Open,DaysLow,DaysHigh,YearLow,YearHigh,PreviousClose,Bid,Ask%20from%20yahoo.finance.quotes%20where%20symbol%20in%20({0})&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys";
-            return string.Format(CultureInfo.InvariantCulture, url, CurrencyQuery);
+            return string.Format(CultureInfo.InvariantCulture, url, query);
         }
 
 
@@ -197,8 +199,8 @@ namespace RenlaLix
             }
 
             // An empty result means the symbol was not in the file. A pair that was never queried
-            // waits for a new file. The first miss after querying is recorded and retried. The
-            // second miss removes the pair and marks its values static.
+            // waits for a new file. The first miss after querying is recorded and retried. A
+            // second miss in a row removes the pair and marks its values static.
             if (values.Count() == 0)
             {
                 lock (SymbolsLock)
@@ -214,11 +216,14 @@ namespace RenlaLix
                     }
                     ActiveCurrencies.Remove(keys[0]); // give up, remove from ActiveCurrencies
                     UrlCurrencies.Remove(keys[0]);
+                    ResetCurrencies.Remove(keys[0]);
                     CurrencyQuery = null;
                     values["rtd_StaticValues"] = 1;
                     return -1;
                 }
             }
+            lock (SymbolsLock)
+                ResetCurrencies.Remove(keys[0]);
             // Derived values are added only after a successful match, so they never stand alone.
             AddKnownValues(keys, values);
             return 0;
@@ -287,8 +292,10 @@ namespace RenlaLix
 
         private static void AddKnownValues(IList<string> keys, IDictionary<string, object> values)
         {
-            // Strips separators and "=X" to leave the bare pair, for example "EURUSD".
-            string sym = keys[0].Replace("/", "").Replace("-", "").Replace("_", "").Replace("=X", "");
+            // Strips separators and "=X" (in either case) to leave the bare pair, for example "EURUSD".
+            string sym = keys[0].Replace("/", "").Replace("-", "").Replace("_", "");
+            if (sym.EndsWith("=X", StringComparison.OrdinalIgnoreCase))
+                sym = sym.Remove(sym.Length - 2);
 
             // Alternative spellings are built by inserting a separator after the first three
             // characters, for example EUR/USD, EUR-USD and EUR_USD. Shorter symbols are left

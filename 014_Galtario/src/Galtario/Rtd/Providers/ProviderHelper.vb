@@ -218,9 +218,9 @@ Namespace Galtario.Rtd.Providers
             ' unchanged.
             If String.IsNullOrEmpty(value) OrElse String.Equals(value, "N/A", StringComparison.Ordinal) OrElse String.Equals(value, "NaN", StringComparison.Ordinal) OrElse String.Equals(value, "-", StringComparison.Ordinal) Then
                 Return Nothing
-            ElseIf Double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, v) = True Then
+            ElseIf Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) = True Then
                 Return v
-            ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, v) = True Then
+            ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) = True Then
                 Return v / 100
             End If
 

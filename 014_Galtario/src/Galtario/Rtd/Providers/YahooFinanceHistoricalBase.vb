@@ -359,9 +359,9 @@ Public MustInherit Class YahooFinanceHistoricalBase
     Dim Low As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "low")
     Dim Close As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "close")
     Dim Volume As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "volume")
-    ' The adjusted column is read from the "unadjclose" series. When that series is absent, it
+    ' The adjusted column is read from the "adjclose" series. When that series is absent, it
     ' repeats the close values.
-    Dim AdjClose As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "unadjclose", 0, "unadjclose")
+    Dim AdjClose As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "adjclose", 0, "adjclose")
     If AdjClose Is Nothing Then AdjClose = Close
 
     If Open IsNot Nothing Then
