@@ -178,7 +178,7 @@ namespace RenlaLix
                     FindJsonNeighborStrikes(text, @"""contractSymbol"":""", optionCode, values);
                 else
                     FindHtmlNeighborStrikes(text, ">", optionCode, values);
-                if (values.ContainsKey("Strike+0") || values.ContainsKey("Strike+0"))
+                if (values.ContainsKey("Strike+0") || values.ContainsKey("Strike-0"))
                     values["rtd_StaticValues"] = 1;
                 else if (!DeletedDataFiles.Contains(fileName))
                     try
@@ -439,10 +439,9 @@ namespace RenlaLix
                     if (after_Value > 0d)
                         values["Strike+0"] = after_Value;
                     // "Strike" must already be in values; GetDataFromFile stores it before calling
-                    // here. With no neighbour on one side that value stays 0, so the distance test
-                    // can pick 0 as the nearest strike.
+                    // here. With no neighbour above, the one below is the nearest strike.
                     double strike = Conversions.ToDouble(values["Strike"]);
-                    if (((strike - before_Value) < (after_Value - strike)))
+                    if (after < 0 || ((strike - before_Value) < (after_Value - strike)))
                         values["Strike~0"] = before_Value;
                     else
                         values["Strike~0"] = after_Value;

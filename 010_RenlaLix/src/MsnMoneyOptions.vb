@@ -182,6 +182,9 @@ Public Class MsnMoneyOptions
         ' so earlier entries are skipped.
         Dim s As String = """price"":""" & strike.ToString("F2", CultureInfo.InvariantCulture) & """"
         Dim k As Integer = Text.IndexOf(s, n, StringComparison.Ordinal)
+        ' A call's strike lies before the put section, which FindNeighborStrikesByScan assumes too.
+        Dim p As Integer = Text.IndexOf("""P"":[", StringComparison.Ordinal)
+        If optionType = "CALL" AndAlso p >= 0 AndAlso k > p Then k = -1
         ' With no exact strike, only the neighbouring strikes are reported and the values are
         ' flagged as static.
         If (k < 0) Then
@@ -205,7 +208,7 @@ Public Class MsnMoneyOptions
     ''' equal the exact strike.
     ''' </summary>
     Private Shared Sub FindNeighborStrikes(ByVal text As String, ByVal optionIndex As Integer, ByVal values As IDictionary(Of String, Object))
-        Dim strike As Double = values("strike")
+        Dim strike As Double = values("Strike")
 
         ' Save current call/put option strike
         values("Strike-0") = strike
@@ -216,7 +219,7 @@ Public Class MsnMoneyOptions
         If (i > 0) Then
             Dim j As Integer = text.IndexOf(""""c, i + 9)
             Dim d As Double
-            If (Double.TryParse(text.Substring(i + 9, j - i - 10), d)) Then
+            If (Double.TryParse(text.Substring(i + 9, j - i - 9), NumberStyles.Number, CultureInfo.InvariantCulture, d)) Then
                 If (d < strike) Then
                     ' Save previous call/put option strike
                     values("Strike-1") = d
@@ -232,7 +235,7 @@ Public Class MsnMoneyOptions
         If (i > 0) Then
             Dim j As Integer = text.IndexOf(""""c, i + 9)
             Dim d As Double
-            If (Double.TryParse(text.Substring(i + 9, j - i - 10), d)) Then
+            If (Double.TryParse(text.Substring(i + 9, j - i - 9), NumberStyles.Number, CultureInfo.InvariantCulture, d)) Then
                 If (d > strike) Then
                     ' Save next call/put option strike
                     values("Strike+1") = d
@@ -279,8 +282,8 @@ Public Class MsnMoneyOptions
                 Else
                     strikeEq = d
                 End If
-                n = text.IndexOf(s, n, StringComparison.Ordinal)
             End If
+            n = text.IndexOf(s, n, StringComparison.Ordinal)
         End While
 
         ' Zero means no strike was found on that side, so nothing is written.
@@ -317,8 +320,8 @@ Public Class MsnMoneyOptions
 
         Dim s0 As Double = values("Strike")
         ' Strike~0 takes the nearer neighbour, and ties go up. Strike 11 between 10 and 12.5 gives
-        ' 10; strike 11 between 10 and 12 gives 12.
-        If (s0 - strikeDown < strikeUp - s0) Then
+        ' 10; strike 11 between 10 and 12 gives 12. A strike above all others gives the highest.
+        If strikeUp = 0 OrElse (strikeDown > 0 AndAlso s0 - strikeDown < strikeUp - s0) Then
             values("Strike~0") = strikeDown
         Else
             values("Strike~0") = strikeUp

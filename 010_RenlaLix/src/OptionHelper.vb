@@ -81,7 +81,7 @@ Public Class OptionHelper
     ''' Expects a symbol, a six-digit yyMMdd date, C or P, then the strike digits, as in
     ''' "YHOO140215C00010000".
     ''' </summary>
-    Friend Shared Sub ParseOptionCode(ByVal optionCode As String, ByRef symbol As String, ByRef expDate As DateTime, ByRef strike As Double, ByRef optionType As String)
+    Friend Shared Sub ParseOptionCode(ByRef optionCode As String, ByRef symbol As String, ByRef expDate As DateTime, ByRef strike As Double, ByRef optionType As String)
         If (String.IsNullOrEmpty(optionCode)) Then
             Return
         End If

@@ -33,9 +33,11 @@ Friend NotInheritable Class JsonHelper
 
             ch = json.Chars(i)
 
-            ' Every double quote flips the string state, so brackets, commas and colons inside
-            ' quotes are ignored.
-            If ch = """"c Then
+            ' Every double quote that no backslash escapes flips the string state, so brackets,
+            ' commas and colons inside quotes are ignored.
+            If insideString AndAlso ch = "\"c Then
+                i += 1
+            ElseIf ch = """"c Then
                 insideString = Not insideString
             ElseIf Not insideString Then
 
@@ -52,8 +54,8 @@ Friend NotInheritable Class JsonHelper
                     Case ","c, "]"c, "}"c
 
                         ' startIndex is -1 right after a closing bracket, so the ',' or '}'
-                        ' following a nested container stores nothing.
-                        If startIndex > 0 Then
+                        ' following a nested container stores nothing; nor does an empty one.
+                        If startIndex > 0 AndAlso (ch = ","c OrElse json.Substring(startIndex, i - startIndex).Trim().Length > 0) Then
 
                             dataValue = json.Substring(startIndex, i - startIndex)
                             If convertFunction IsNot Nothing Then
@@ -306,7 +308,9 @@ Friend NotInheritable Class JsonHelper
         Dim startIndex As Integer = 0
         For i As Integer = 0 To json.Length - 1
             ch = json.Chars(i)
-            If ch = """"c Then
+            If insideString AndAlso ch = "\"c Then
+                i += 1
+            ElseIf ch = """"c Then
                 insideString = Not insideString
             ElseIf Not insideString Then
                 Select Case json.Chars(i)
@@ -321,7 +325,8 @@ Friend NotInheritable Class JsonHelper
 
                     Case ","c, "]"c, "}"c
 
-                        If startIndex > 0 Then
+                        ' An empty container stores nothing.
+                        If startIndex > 0 AndAlso (ch = ","c OrElse json.Substring(startIndex, i - startIndex).Trim().Length > 0) Then
 
                             Dim value As String = json.Substring(startIndex, i - startIndex)
                             Dim name As String = dataStack(dataStack.Count - 1).FullName
@@ -440,9 +445,11 @@ Friend NotInheritable Class JsonHelper
                 Return s
             End If
         ElseIf s.EndsWith(")\/", StringComparison.Ordinal) AndAlso s.StartsWith("\/Date(", StringComparison.OrdinalIgnoreCase) Then
-            ' "\/Date(" and ")\/" take 7 and 3 characters, leaving the milliseconds. Long.Parse
-            ' throws if that part is not a plain integer.
-            Dim dl As Long = Long.Parse(s.Substring(7, s.Length - 10), NumberStyles.Integer, CultureInfo.InvariantCulture)
+            ' "\/Date(" and ")\/" take 7 and 3 characters, leaving the milliseconds and any time
+            ' zone offset, which is left out. Long.Parse throws if the rest is not a plain integer.
+            Dim ms As String = s.Substring(7, s.Length - 10)
+            If ms.IndexOfAny(New Char() {"+"c, "-"c}, 1) > 0 Then ms = ms.Remove(ms.IndexOfAny(New Char() {"+"c, "-"c}, 1))
+            Dim dl As Long = Long.Parse(ms, NumberStyles.Integer, CultureInfo.InvariantCulture)
             ' 621355968000000000 ticks is 1970-01-01 00:00. The result has
             ' DateTimeKind.Unspecified.
             Return New DateTime(621355968000000000).AddMilliseconds(dl)

@@ -162,6 +162,12 @@ namespace RenlaLix.Tests
             Assert.Equal(10.0, values["Strike~0"]);
             Assert.Equal(1, values["rtd_StaticValues"]);
 
+            // A strike above all others has the one below as its neighbour and the nearest.
+            values = NewValues();
+            Assert.Equal(0, RtdHost.Parse(provider, OptionsJson("MSFT", "1.25"), values, "MSFT", "261218", "15", "C"));
+            Assert.Equal(12.5, values["Strike~0"]);
+            Assert.Equal(1, values["rtd_StaticValues"]);
+
             // An options page keeps its expiry dates beside the cache file.
             string dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
             Directory.CreateDirectory(dir);
@@ -200,6 +206,12 @@ namespace RenlaLix.Tests
             Assert.Equal("EURUSD=X", values["Symbol5"]);
             Assert.Equal(0.1, (double)values["Change from 52-Week Low"], 10);
             Assert.Equal(1.09, (double)values["PreviousClose"], 10);
+
+            // A row's cells past the headers have no name; a page without its data section has no pairs.
+            values = NewValues();
+            Assert.Equal(0, RtdHost.Parse(provider, CurrencyPage("1.10").Replace("<p>1.00</p></div>", "<p>1.00</p><p>x</p></div>"), values, "EUR/USD"));
+            Assert.Equal(1.1, values["Price"]);
+            Assert.Equal(-10, RtdHost.Parse(provider, CurrencyPage("1.10").Replace("mjcurrncs-data", "x"), NewValues(), "EUR/USD"));
 
             // A pair that the page lacks is fetched once more, then taken as static.
             Assert.Equal(-10, RtdHost.Parse(provider, CurrencyPage("1.10"), NewValues(), "CHF/USD"));

@@ -35,7 +35,7 @@ Public Class VbPlugInTests
 
     Private Shared Function KeyStatisticsJson(beta As String) As String
         Return "{""quoteSummary"":{""result"":[{""defaultKeyStatistics"":{""beta"":{""raw"":" & beta & ",""fmt"":""1.10""},""forwardPE"":{""raw"":25.5,""fmt"":""25.50""}}," &
-            """financialData"":{""currentRatio"":{""raw"":1.8,""fmt"":""1.80""}},""calendarEvents"":{""earnings"":{""earningsDate"":[{""raw"":86400,""fmt"":""1970-01-02""}]}}}],""error"":null}}"
+            """financialData"":{""currentRatio"":{""raw"":1.8,""fmt"":""1.80""},""grossMargins"":{""raw"":0.7},""operatingMargins"":{""raw"":0.4}},""calendarEvents"":{""earnings"":{""earningsDate"":[{""raw"":86400,""fmt"":""1970-01-02""}]}}}],""error"":null}}"
     End Function
 
     <Fact>
@@ -115,6 +115,10 @@ Public Class VbPlugInTests
         values = NewValues()
         Assert.Equal(0, RtdHost.Parse(provider, ChartJson(105.0), values, "MSFT"))
         Assert.Equal(95.0, values("AdjClose"))
+
+        ' A number past the serial dates is no date; empty lists hold no rows.
+        Assert.Equal(-10, RtdHost.Parse(provider, ChartJson(105.0), NewValues(), "MSFT", "17972064000"))
+        Assert.Equal(-10, RtdHost.Parse(provider, "{""chart"":{""result"":[{""timestamp"":[],""indicators"":{""quote"":[{""open"":[],""high"":[],""low"":[],""close"":[],""volume"":[]}]}}]}}", NewValues(), "MSFT"))
 
         Assert.Equal(-10, RtdHost.Parse(provider, "", NewValues(), "MSFT"))
     End Sub
@@ -204,18 +208,28 @@ Public Class VbPlugInTests
         Assert.Equal(1.0, CDbl(values("PreviousClose")), 10)
         Assert.Equal(12.5, values("Strike+1"))
 
+        ' A values dictionary of the plain kind; a neighbour's strike keeps both its decimals.
+        Dim plain As New Dictionary(Of String, Object)
+        Assert.Equal(0, RtdHost.Parse(provider, OptionJson("1.25").Replace("12.50", "12.25"), plain, "MSFT261218C00010000"))
+        Assert.Equal(12.25, plain("Strike+1"))
+
         ' The four-key form takes a spreadsheet date serial and a spelled-out type.
         values = NewValues()
         Assert.Equal(0, RtdHost.Parse(provider, OptionJson("1.25"), values, "MSFT", New Date(2026, 12, 18).ToOADate.ToString(Globalization.CultureInfo.InvariantCulture), "12.5", "put"))
         Assert.Equal("MSFT261218P00012500", values("OptionCode"))
 
-        ' A strike between two others reports its neighbours and the nearer one.
+        ' A strike between two others reports its neighbours and the nearer one, though a put has it.
         values = NewValues()
-        Assert.Equal(0, RtdHost.Parse(provider, OptionJson("1.25"), values, "MSFT", "261218", "11", "C"))
+        Assert.Equal(0, RtdHost.Parse(provider, OptionJson("1.25").Replace("""P"":[{""price"":""10.00""", """P"":[{""price"":""11.00"""), values, "MSFT", "261218", "11", "C"))
         Assert.Equal(10.0, values("Strike-1"))
         Assert.Equal(12.5, values("Strike+1"))
         Assert.Equal(10.0, values("Strike~0"))
         Assert.Equal(1, values("rtd_StaticValues"))
+
+        ' A strike above all others has the highest as the nearest.
+        values = NewValues()
+        Assert.Equal(0, RtdHost.Parse(provider, OptionJson("1.25"), values, "MSFT", "261218", "15", "C"))
+        Assert.Equal(12.5, values("Strike~0"))
 
         Assert.Equal(-1, RtdHost.Parse(provider, OptionJson("1.25"), NewValues(), "MSFT", "261218", "10", "X"))
         Assert.Equal(-10, RtdHost.Parse(provider, "{""error"":""none""}", NewValues(), "MSFT261218C00010000"))
@@ -239,6 +253,13 @@ Public Class VbPlugInTests
         Assert.Equal(0, RtdHost.Parse(provider, KeyStatisticsJson("1.1"), values, "MSFT"))
         Assert.Equal(New Date(1970, 1, 2), values("Earnings Date1"))
         Assert.Equal(0, values("Earnings Date2"))
+        Assert.Equal(0.4, values("Operating Margin"))
+
+        ' An escaped quote stays in its string; a date may carry a time zone offset.
+        values = NewValues()
+        Assert.Equal(0, RtdHost.Parse(provider, "{""quoteSummary"":{""result"":[{""summaryProfile"":{""note"":""a 12\"" pipe, steel"",""lastSplitDate"":""\/Date(86400000+0100)\/""},""defaultKeyStatistics"":{""beta"":{""raw"":1.3}}}]}}", values, "MSFT"))
+        Assert.Equal(New Date(1970, 1, 2), values("summaryProfile_lastSplitDate"))
+        Assert.Equal(1.3, values("Beta"))
 
         values = NewValues()
         Assert.Equal(0, RtdHost.Parse(provider, "{""quoteSummary"":{""result"":[{""Last"":120.0,""52-Week Low"":100.0,""52-Week High"":150.0,""50-Day Moving Average"":0}]}}", values, "MSFT"))

@@ -290,7 +290,8 @@ namespace RenlaLix
                 // Each data row begins at an "mcrow" marker and ends at the next one. The last row
                 // ends at "currncs-ad". At most ten cells are read per row.
                 pos = text.IndexOf("mjcurrncs-data", StringComparison.Ordinal);
-                pos = text.IndexOf("mcrow", pos, StringComparison.Ordinal);
+                // A page without the data section has no rows.
+                pos = pos < 0 ? -1 : text.IndexOf("mcrow", pos, StringComparison.Ordinal);
                 int adPos = text.IndexOf("currncs-ad", StringComparison.Ordinal);
                 while (pos >= 0)
                 {
@@ -337,9 +338,9 @@ namespace RenlaLix
                         headers.Insert(1, "Symbol");
                         if (row != null)
                         {
-                            // There is one key per cell, so a row with more cells than headers
-                            // (after the insert) goes past the header list.
-                            int lastCell = row.Count - 1;
+                            // There is one key per cell; cells past the header list (after the
+                            // insert) have no key and are left out.
+                            int lastCell = Math.Min(row.Count, headers.Count) - 1;
                             for (int i = 0; i <= lastCell; i++)
                             {
                                 string key = headers[i];

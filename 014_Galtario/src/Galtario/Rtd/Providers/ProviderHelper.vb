@@ -391,9 +391,9 @@ Namespace Galtario.Rtd.Providers
                 Return True
             Else
                 Dim v As Double
-                If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, v) = True Then
-                    ' Any other number is read as an OLE Automation serial. A value outside the
-                    ' range FromOADate accepts throws instead of returning False.
+                If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, v) = True AndAlso v > -657435.0 AndAlso v < 2958466.0 Then
+                    ' Any other number within the range that FromOADate accepts is read as an OLE
+                    ' Automation serial.
                     dt = Date.FromOADate(v)
                     Return True
                 Else
