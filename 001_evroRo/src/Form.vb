@@ -45,7 +45,7 @@ Public NotInheritable Class FormService
                   For row As Integer = 0 To rowcount - 1
                      val = table.Rows(row).Cells(col.Name).Value
                      If (val IsNot Nothing) Then
-                        k = val.ToString()
+                        k = Convert.ToString(val, Globalization.CultureInfo.InvariantCulture)
                         If k.IndexOf("."c) > 0 Then
                            ' Counts the digits after the first '.' of the text. For example,
                            ' "12.345" has length 6 and the dot at index 2, giving 6-2-1 = 3. A
@@ -327,6 +327,7 @@ Public Class FormSettings
          ' The default is the value's own text, or "" for Nothing.
          RegisterSettingsProperty(propertyName, propertyType, If((value Is Nothing), "", value.ToString()))
          SaveSettingsProperty(propertyName, value)
+         [Default].Save()
       Catch ex As ArgumentException
 
       Catch ex As ConfigurationException
@@ -339,13 +340,15 @@ Public Class FormSettings
       ' size and location.
       If size.Width = 0 OrElse size.Height = 0 Then Return
 
-      ' The size is clamped to the working area of the screen holding the saved location. The
-      ' location itself is applied unchanged.
+      ' The size is clamped to the working area of the screen holding, or nearest to, the saved
+      ' location, and the location is moved so that the form lies within that area.
       Dim currentScreen = Screen.FromPoint(location)
       Dim rect As Rectangle = currentScreen.WorkingArea
 
       size.Width = Math.Min(size.Width, rect.Width)
       size.Height = Math.Min(size.Height, rect.Height)
+      location.X = Math.Max(rect.Left, Math.Min(location.X, rect.Right - size.Width))
+      location.Y = Math.Max(rect.Top, Math.Min(location.Y, rect.Bottom - size.Height))
 
       f.Location = location
       f.Size = size
@@ -363,11 +366,9 @@ Public Class FormSettings
 
          Dim windowState = CType([Default]("WindowState"), FormWindowState)
 
-         ' Any state other than Normal, Minimized included, is restored as Maximized. The
-         ' return also skips restoring splitters and column widths for that window.
+         ' Any state other than Normal, Minimized included, is restored as Maximized.
          If windowState <> FormWindowState.Normal Then
             form.WindowState = FormWindowState.Maximized
-            Return
          Else
             form.WindowState = FormWindowState.Normal
 

@@ -377,14 +377,16 @@ Public Class FormManager
         Catch ex As Exception
         End Try
 
+        Dim saved As Boolean = True
         For Each row As DataRow In Configurations.Rows
             ' Only rows edited since loading are written; untouched files are left alone.
             If row.RowState = DataRowState.Modified Then
-                SaveConfigurationFile(CStr(row("FileName")), Configurations)
+                saved = SaveConfigurationFile(CStr(row("FileName")), Configurations) AndAlso saved
             End If
         Next
-        ' Every row becomes Unchanged here, whether or not its file was written.
-        Configurations.AcceptChanges()
+        ' The rows become Unchanged only when every file was written, so a failed one still asks
+        ' to be saved.
+        If saved Then Configurations.AcceptChanges()
     End Sub
 
     ''' <summary>
@@ -456,22 +458,23 @@ Public Class FormManager
 
     ''' <summary>
     ''' This writes the eight setting keys from the row back into the file's appSettings. A file
-    ''' with no row is skipped, and any failure is shown in a message box.
+    ''' with no row is skipped, and any failure is shown in a message box and gives False.
     ''' </summary>
-    Friend Sub SaveConfigurationFile(fileName As String, dt As DataTable)
+    Friend Function SaveConfigurationFile(fileName As String, dt As DataTable) As Boolean
         If String.IsNullOrEmpty(fileName) Then
-            Return
+            Return True
         End If
 
         Dim row As DataRow = Nothing
         For Each r As DataRow In dt.Rows()
-            If CStr(r("FileName")) = fileName Then
+            ' A cut row is deleted until the rows are accepted, and its fields can't be read.
+            If r.RowState <> DataRowState.Deleted AndAlso CStr(r("FileName")) = fileName Then
                 row = r
                 Exit For
             End If
         Next
         If row Is Nothing Then
-            Return
+            Return True
         End If
 
         Try
@@ -511,8 +514,10 @@ Public Class FormManager
             config.Save()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, Text)
+            Return False
         End Try
-    End Sub
+        Return True
+    End Function
 
     Private Sub TableConnections_EditingControlShowing(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewEditingControlShowingEventArgs) Handles TableConnections.EditingControlShowing
         UpdateControls()
@@ -605,7 +610,7 @@ Public Class FormManager
                 Dim sTime As String = e.FormattedValue.ToString().Replace("24:00:00", "00:00:00")
                 ' The "zzz" part requires a signed hh:mm offset, so "09:30:00" with no offset is
                 ' rejected.
-                If Date.TryParseExact(sTime, {"h:mm:ss zzz"}, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, convertedValue) Then
+                If Date.TryParseExact(sTime, {"H:mm:ss zzz"}, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, convertedValue) Then
                     ' ok
                 Else
                     MsgBox(LocalizationManager.GetString("Specify a time value with a timezone offset\r\nlike 09:30:00 -05:00, 09:00:00 +00:00, or 09:30:00 +03:00"), MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, Text)
@@ -615,7 +620,7 @@ Public Class FormManager
             Case ColumnRefreshInterval.Index
                 Dim convertedValue As DateTime
                 ' Example of an accepted value: "00:15:00".
-                If Date.TryParseExact(e.FormattedValue.ToString(), {"h:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, convertedValue) Then
+                If Date.TryParseExact(e.FormattedValue.ToString(), {"H:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, convertedValue) Then
                     ' ok
                 Else
                     MsgBox(LocalizationManager.GetString("Specify a time interval with hours, minutes, and seconds like 00:15:00"), MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, Text)
@@ -685,7 +690,8 @@ Public Class FormManager
     Private Function GetOpenedFiles() As IList(Of String)
         Dim result As New List(Of String)
         For Each row As DataRow In Configurations.Rows
-            result.Add(CStr(row("FileName")))
+            ' A cut row's file is no longer open.
+            If row.RowState <> DataRowState.Deleted Then result.Add(CStr(row("FileName")))
         Next
         Return result
     End Function
@@ -721,7 +727,7 @@ Public Class FormManager
 
     Private Sub MenuItemEditCut_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItemEditCut.Click, ButtonEditCut.Click
         If Me.TableConnections.IsCurrentCellInEditMode AndAlso Me.TableConnections.EditingControl IsNot Nothing Then
-            DirectCast(Me.TableConnections.EditingControl, TextBox)?.Cut()
+            TryCast(Me.TableConnections.EditingControl, TextBox)?.Cut()
         Else
             If Me.TableConnections.SelectedRows.Count > 0 Then
                 CopyToClipboard(Me.TableConnections)
@@ -740,7 +746,7 @@ Public Class FormManager
 
     Private Sub MenuItemEditCopy_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItemEditCopy.Click, ButtonEditCopy.Click
         If Me.TableConnections.IsCurrentCellInEditMode AndAlso Me.TableConnections.EditingControl IsNot Nothing Then
-            DirectCast(Me.TableConnections.EditingControl, TextBox)?.Copy()
+            TryCast(Me.TableConnections.EditingControl, TextBox)?.Copy()
         Else
             CopyToClipboard(Me.TableConnections)
         End If
@@ -748,7 +754,7 @@ Public Class FormManager
 
     Private Sub MenuItemEditPaste_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItemEditPaste.Click, ButtonEditPaste.Click
         If Me.TableConnections.IsCurrentCellInEditMode AndAlso Me.TableConnections.EditingControl IsNot Nothing Then
-            DirectCast(Me.TableConnections.EditingControl, TextBox)?.Paste()
+            TryCast(Me.TableConnections.EditingControl, TextBox)?.Paste()
         Else
             PasteFromClipboard(Me.TableConnections)
         End If
@@ -756,7 +762,7 @@ Public Class FormManager
 
     Private Sub MenuItemSelectAll_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItemSelectAll.Click
         If Me.TableConnections.IsCurrentCellInEditMode AndAlso Me.TableConnections.EditingControl IsNot Nothing Then
-            DirectCast(Me.TableConnections.EditingControl, TextBox)?.SelectAll()
+            TryCast(Me.TableConnections.EditingControl, TextBox)?.SelectAll()
         Else
             Me.TableConnections.SelectAll()
         End If

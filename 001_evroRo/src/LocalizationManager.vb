@@ -321,7 +321,8 @@ Public NotInheritable Class LocalizationManager
         ' Menu/Items
         Select Case control.GetType.ToString
             Case "System.Windows.Forms.MenuStrip", _
-                 "System.Windows.Forms.ToolStrip"
+                 "System.Windows.Forms.ToolStrip", _
+                 "System.Windows.Forms.StatusStrip"
                 ' Tool strips keep their entries in Items, not Controls, so they are walked here.
                 For Each itm In control.Items
                     ApplyForm(formName, itm, func)
@@ -369,9 +370,11 @@ Public NotInheritable Class LocalizationManager
         If String.IsNullOrEmpty(name) Then
             Select Case control.GetType.ToString
                 Case "System.Windows.Forms.ColumnHeader"
-                    ' A column header without a name is keyed by its current text: a header
-                    ' "Price" on Form1 gives "Form1.ColumnHeaderPrice.Text".
-                    fullName = formName & ".ColumnHeader" & control.Text & "." & propertyName
+                    ' A column header without a name is keyed by its first text, kept in its Tag so
+                    ' that a translation keeps the key: a header "Price" on Form1 gives
+                    ' "Form1.ColumnHeaderPrice.Text".
+                    If control.Tag Is Nothing Then control.Tag = control.Text
+                    fullName = formName & ".ColumnHeader" & control.Tag & "." & propertyName
             End Select
         End If
 
@@ -411,7 +414,8 @@ Public NotInheritable Class LocalizationManager
         If String.IsNullOrEmpty(name) Then
             Select Case control.GetType.ToString
                 Case "System.Windows.Forms.ColumnHeader"
-                    fullName = formName & ".ColumnHeader" & control.Text & "." & propertyName
+                    If control.Tag Is Nothing Then control.Tag = control.Text
+                    fullName = formName & ".ColumnHeader" & control.Tag & "." & propertyName
             End Select
         End If
 
@@ -683,7 +687,8 @@ Public NotInheritable Class LocalizationManager
                     End If
 
                     If val IsNot Nothing Then
-                        idAttribute.Value = CStr(val).Replace("""", "&quot;")
+                        ' The document escapes the value itself when it is written.
+                        idAttribute.Value = CStr(val)
                     End If
                 End If
 

@@ -71,6 +71,10 @@ Public Class EvroRoTests
                 grid.BeginEdit(True)
                 Dim comboBox As ComboBox = DirectCast(grid.EditingControl, ComboBox)
                 Assert.Equal({"Yes", "Once", "No"}, comboBox.Items.Cast(Of Object).Select(Function(item) comboBox.GetItemText(item)))
+                ' The edit menu leaves a list's editing control alone.
+                For Each item In {form.MenuItemEditCut, form.MenuItemEditCopy, form.MenuItemEditPaste, form.MenuItemSelectAll}
+                    item.PerformClick()
+                Next
 
                 ' "No" is picked as the mouse picks it, then the cell is edited again and left as it is.
                 comboBox.SelectedIndex = 2
@@ -127,6 +131,7 @@ Public Class EvroRoTests
             "; FormAbout.ButtonOK.Text=commented out",
             "FormAbout.ButtonOK.Text=O=K",
             "FormAbout.FormAbout.Text=Informazioni\r\nsu evroRo",
+            "FormManager.ToolStripStatusLabel1.Text=File aperto",
             "String.Hello=Ciao"})
         LocalizationManager.Path = folder
         Using form As New FormAbout
@@ -135,6 +140,11 @@ Public Class EvroRoTests
             Assert.Equal("O=K", form.ButtonOK.Text)
             Assert.Equal("Informazioni" & vbCrLf & "su evroRo", form.Text)
             Assert.Equal("Ciao", LocalizationManager.GetString("Hello"))
+            ' The status strip's labels too.
+            Using manager As New FormManager
+                LocalizationManager.Load(manager)
+                Assert.Equal("File aperto", manager.ToolStripStatusLabel1.Text)
+            End Using
 
             ' A language without a file gives the captions back.
             LocalizationManager.Load("evroRo-", CultureInfo.GetCultureInfo("de-DE"))
@@ -156,6 +166,10 @@ Public Class EvroRoTests
         Using form As New FormAbout
             FormSettings.LoadFormState(form)
             Assert.Equal(size, form.Size)
+            ' A single property is kept as well.
+            FormSettings.LoadFormProperty(form, "Note", GetType(String), "")
+            FormSettings.SaveFormProperty(form, "Note", GetType(String), "kept")
+            Assert.Equal("kept", FormSettings.LoadFormProperty(form, "Note", GetType(String), ""))
         End Using
     End Sub
 End Class
