@@ -304,7 +304,7 @@ Public Class YahooFinanceHistoricalData
         Dim firstDate As Date
         If idx < 0 Then
             Dim fdate As Date
-            If FirstDates.TryGetValue(keys(0), fdate) Then Return -10
+            If Not FirstDates.TryGetValue(keys(0), fdate) Then Return -10
             If fdate < Now.AddDays(numberOfDays / 5 * 7) Then Return -1
             Return -10
         Else
