@@ -207,9 +207,10 @@ namespace RenlaLix.Tests
             Assert.Equal(0.1, (double)values["Change from 52-Week Low"], 10);
             Assert.Equal(1.09, (double)values["PreviousClose"], 10);
 
-            // A row's cells past the headers have no name; a page without its data section has no pairs.
+            // A row's cells past the headers have no name, a price may come in exponent notation,
+            // and a page without its data section has no pairs.
             values = NewValues();
-            Assert.Equal(0, RtdHost.Parse(provider, CurrencyPage("1.10").Replace("<p>1.00</p></div>", "<p>1.00</p><p>x</p></div>"), values, "EUR/USD"));
+            Assert.Equal(0, RtdHost.Parse(provider, CurrencyPage("1.1E0").Replace("<p>1.00</p></div>", "<p>1.00</p><p>x</p></div>"), values, "EUR/USD"));
             Assert.Equal(1.1, values["Price"]);
             Assert.Equal(-10, RtdHost.Parse(provider, CurrencyPage("1.10").Replace("mjcurrncs-data", "x"), NewValues(), "EUR/USD"));
 

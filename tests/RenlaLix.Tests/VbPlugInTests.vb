@@ -188,7 +188,7 @@ Public Class VbPlugInTests
     <Fact>
     Public Sub MsnMoneyOptionsServesTwoSymbols()
         RtdHost.WriteCache("MsnMoneyOptions.MSFT-261218.json", OptionJson("1.25"))
-        RtdHost.WriteCache("MsnMoneyOptions.IBM-261218.json", OptionJson("2.25"))
+        RtdHost.WriteCache("MsnMoneyOptions.IBM-261218.json", OptionJson("2.25E0"))
         Using host As New RtdHost
             host.Expect("MsnMoneyOptions,MSFT261218C00010000,Last", 1.25)
             host.Expect("MsnMoneyOptions,IBM,2026-12-18,10,C,Last", 2.25)
