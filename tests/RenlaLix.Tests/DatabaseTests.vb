@@ -1,5 +1,5 @@
 ''' <summary>
-''' Database tables through RtdServer, on the sample database (013_RenlaLix/db/SampleDb.sql) that
+''' Database tables through RtdServer, on the sample database (RenlaLix/db/SampleDb.sql) that
 ''' DataProviders/SampleDb.config names.
 ''' </summary>
 Public Class DatabaseTests
