@@ -34,7 +34,7 @@ internal class ProviderHelper
                     // the next empty read.
                     DeletedDataFiles.Add(fileName);
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
                 // we deleted the data file, wait for it to replaced
@@ -61,23 +61,23 @@ internal class ProviderHelper
             {
                 return File.ReadAllText(fileName);
             }
-            catch (FileNotFoundException ex)
+            catch (FileNotFoundException)
             {
                 // don't sleep, just try again
             }
-            catch (DirectoryNotFoundException ex)
+            catch (DirectoryNotFoundException)
             {
             }
-            catch (NotSupportedException ex)
+            catch (NotSupportedException)
             {
             }
-            catch (UnauthorizedAccessException ex)
+            catch (UnauthorizedAccessException)
             {
             }
-            catch (SecurityException ex)
+            catch (SecurityException)
             {
             }
-            catch (IOException ex)
+            catch (IOException)
             {
                 // sleep and try again
                 Thread.Sleep(100);
@@ -133,10 +133,11 @@ internal class ProviderHelper
     static internal void AddNumberValues(IDictionary<string, object> values)
     {
         // A snapshot is taken because the dictionary gains new keys inside the loop.
-        var world = values.ToArray();
-        for (int i = 0; i < world.Length; i++)
+        var pairs = values.ToArray();
+        for (int i = 0; i < pairs.Length; i++)
         {
-            var kvp = world[i];
+            var kvp = pairs[i];
+
             double d = default(double);
             if (kvp.Value is string)
             {
@@ -158,10 +159,11 @@ internal class ProviderHelper
 
     internal static void AddNameWithoutSpaces(IDictionary<string, object> values)
     {
-        var world = values.ToArray();
-        for (int i = 0; i < world.Length; i++)
+        var pairs = values.ToArray();
+        for (int i = 0; i < pairs.Length; i++)
         {
-            var kvp = world[i];
+            var kvp = pairs[i];
+
             // A space at position 0 is ignored. Existing keys are never overwritten.
             if (kvp.Key.IndexOf(' ') > 0)
             {

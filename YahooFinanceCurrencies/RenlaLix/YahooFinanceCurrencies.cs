@@ -19,7 +19,7 @@ namespace RenlaLix
         /// Pairs that have already come back empty once. A second empty result for a pair drops it
         /// from the query.
         /// </summary>
-        private HashSet<string> ResetCurrencies = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+        private HashSet<string> MissedCurrencies = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         private HashSet<string> ActiveCurrencies = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         /// <summary>
         /// Pairs that were placed in the last built query. Only these can be judged missing from a
@@ -194,14 +194,14 @@ namespace RenlaLix
             }
             finally
             {
-                if (xmlReader != null)
-                    xmlReader.Close();
+                xmlReader.Close();
             }
+
 
             // An empty result means the symbol was not in the file. A pair that was never queried
             // waits for a new file. The first miss after querying is recorded and retried. A
             // second miss in a row removes the pair and marks its values static.
-            if (values.Count() == 0)
+            if (values.Count == 0)
             {
                 lock (SymbolsLock)
                 {
@@ -209,21 +209,21 @@ namespace RenlaLix
                     {
                         return -10;
                     }
-                    if (!ResetCurrencies.Contains(keys[0]))
+                    if (!MissedCurrencies.Contains(keys[0]))
                     {
-                        ResetCurrencies.Add(keys[0]);
+                        MissedCurrencies.Add(keys[0]);
                         return -10;
                     }
                     ActiveCurrencies.Remove(keys[0]); // give up, remove from ActiveCurrencies
                     UrlCurrencies.Remove(keys[0]);
-                    ResetCurrencies.Remove(keys[0]);
+                    MissedCurrencies.Remove(keys[0]);
                     CurrencyQuery = null;
                     values["rtd_StaticValues"] = 1;
                     return -1;
                 }
             }
             lock (SymbolsLock)
-                ResetCurrencies.Remove(keys[0]);
+                MissedCurrencies.Remove(keys[0]);
             // Derived values are added only after a successful match, so they never stand alone.
             AddKnownValues(keys, values);
             return 0;
