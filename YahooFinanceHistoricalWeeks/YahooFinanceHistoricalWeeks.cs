@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
-using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic.CompilerServices;
 namespace RenlaLix
 {
@@ -138,9 +137,7 @@ namespace RenlaLix
         {
             if (synonyms != null)
             {
-                int i;
-                int loopTo = ColumnSynonyms.GetLength(0) - 1;
-                for (i = 0; i <= loopTo; i++)
+                for (int i = 0; i < ColumnSynonyms.GetLength(0); i++)
                     synonyms[ColumnSynonyms[i, 1]] = ColumnSynonyms[i, 0];
             }
         }
@@ -181,8 +178,7 @@ namespace RenlaLix
                 result = -1;
             else
             {
-                String text;
-                text = GetFileText(fileName);
+                String text = GetFileText(fileName);
                 if (String.IsNullOrEmpty(text))
                     result = -10;
                 else if (keys.Count > 1 && String.Equals(keys[1], "TradingDay", StringComparison.OrdinalIgnoreCase))
@@ -208,9 +204,9 @@ namespace RenlaLix
                             }
                         }
                     }
-                    var tempList = new List<IDictionary<String, Object>>();
-                    ParseHistoricalPrices(text, tempList);
-                    if (tempList.Count == 0)
+                    var rows = new List<IDictionary<String, Object>>();
+                    ParseHistoricalPrices(text, rows);
+                    if (rows.Count == 0)
                     {
                         // An unparsable file is deleted once so it can be fetched again, returning
                         // -10; if the same name fails again after that, -1 is returned rather than
@@ -222,11 +218,8 @@ namespace RenlaLix
                                 System.IO.File.Delete(fileName);
                                 DeletedDataFiles.Add(fileName);
                             }
-                            catch (Exception ex)
+                            catch (Exception)
                             {
-                                ProjectData.SetProjectError(ex);
-                                var e = ex;
-                                ProjectData.ClearProjectError();
                             }
 
                             result = -10;
@@ -240,7 +233,7 @@ namespace RenlaLix
                         // can be deleted again.
                         DeletedDataFiles.Remove(fileName);
                         values["Symbol"] = keys[0];
-                        AddKnownValues(values, tempList, dt);
+                        AddKnownValues(values, rows, dt);
                         result = 0;
                     }
                 }
@@ -260,9 +253,7 @@ namespace RenlaLix
             }
             else
             {
-                int i, loopTo;
-                loopTo = list.Count - 1;
-                for (i = 0; i <= loopTo; i++)
+                for (int i = 0; i < list.Count; i++)
                 {
                     // The list is newest-first, so the first row dated on or before dt is the
                     // latest week not after the requested date.
@@ -293,45 +284,45 @@ namespace RenlaLix
             }
 
             // Get current data
-            var iDict = list[index];
-            values["Date"] = iDict["date"];
-            values["Open"] = iDict["open"];
-            values["High"] = iDict["high"];
-            values["Low"] = iDict["low"];
-            values["Close"] = iDict["close"];
-            values["Volume"] = iDict["volume"];
-            values["AdjClose"] = iDict["adjClose"];
+            var row = list[index];
+            values["Date"] = row["date"];
+            values["Open"] = row["open"];
+            values["High"] = row["high"];
+            values["Low"] = row["low"];
+            values["Close"] = row["close"];
+            values["Volume"] = row["volume"];
+            values["AdjClose"] = row["adjClose"];
 
             // The oldest row has no earlier week, so Prev fields and changes are left unset for
             // it.
             if (index != list.Count - 1)
             {
                 // Get prev data
-                var pDict = list[index + 1];
-                values["PrevDate"] = pDict["date"];
-                values["PrevOpen"] = pDict["open"];
-                values["PrevHigh"] = pDict["high"];
-                values["PrevLow"] = pDict["low"];
-                values["PrevClose"] = pDict["close"];
-                values["PrevVolume"] = pDict["volume"];
-                values["PrevAdjClose"] = pDict["adjClose"];
+                var prevRow = list[index + 1];
+                values["PrevDate"] = prevRow["date"];
+                values["PrevOpen"] = prevRow["open"];
+                values["PrevHigh"] = prevRow["high"];
+                values["PrevLow"] = prevRow["low"];
+                values["PrevClose"] = prevRow["close"];
+                values["PrevVolume"] = prevRow["volume"];
+                values["PrevAdjClose"] = prevRow["adjClose"];
 
-                var PrevClose = Conversions.ToDouble(pDict["close"]);
+                var prevClose = Conversions.ToDouble(prevRow["close"]);
                 // A zero previous close would divide by zero, so Change and ChangeInPercent are
                 // left unset; a ChangeInPercent of 0.05 means a 5% rise, e.g. close 105 after 100.
-                if (PrevClose != 0.0)
+                if (prevClose != 0.0)
                 {
-                    var iClose = Conversions.ToDouble(iDict["close"]);
-                    values["Change"] = iClose - PrevClose;
-                    values["ChangeInPercent"] = iClose / PrevClose - 1.0;
+                    var close = Conversions.ToDouble(row["close"]);
+                    values["Change"] = close - prevClose;
+                    values["ChangeInPercent"] = close / prevClose - 1.0;
                 }
 
-                var PrevAdjClose = Conversions.ToDouble(pDict["adjClose"]);
-                if (PrevAdjClose != 0.0)
+                var prevAdjClose = Conversions.ToDouble(prevRow["adjClose"]);
+                if (prevAdjClose != 0.0)
                 {
-                    var iAdjClose = Conversions.ToDouble(iDict["adjClose"]);
-                    values["AdjChange"] = iAdjClose - PrevAdjClose;
-                    values["AdjChangeInPercent"] = iAdjClose / PrevAdjClose - 1.0;
+                    var adjClose = Conversions.ToDouble(row["adjClose"]);
+                    values["AdjChange"] = adjClose - prevAdjClose;
+                    values["AdjChangeInPercent"] = adjClose / prevAdjClose - 1.0;
                 }
             }
         }
@@ -346,7 +337,7 @@ namespace RenlaLix
                 // Only IOException is retried, sleeping 100 ms between tries, for three attempts
                 // in all. Missing files, access and path errors are also counted but not waited
                 // on, and null is returned once the attempts are used up.
-                Int32 i = 0; // IOException retry counter
+                Int32 attempt = 0;
                 do
                 {
                     try
@@ -354,46 +345,28 @@ namespace RenlaLix
                         result = System.IO.File.ReadAllText(fileName);
                         return result;
                     }
-                    catch (System.IO.FileNotFoundException ex)
+                    catch (System.IO.FileNotFoundException)
                     {
-                        ProjectData.SetProjectError((Exception)ex);
-                        var msg = ex.Message;
-                        ProjectData.ClearProjectError();
                     }
-                    catch (System.IO.DirectoryNotFoundException ex)
+                    catch (System.IO.DirectoryNotFoundException)
                     {
-                        ProjectData.SetProjectError((Exception)ex);
-                        var msg = ex.Message;
-                        ProjectData.ClearProjectError();
                     }
-                    catch (NotSupportedException ex)
+                    catch (NotSupportedException)
                     {
-                        ProjectData.SetProjectError((Exception)ex);
-                        var msg = ex.Message;
-                        ProjectData.ClearProjectError();
                     }
-                    catch (UnauthorizedAccessException ex)
+                    catch (UnauthorizedAccessException)
                     {
-                        ProjectData.SetProjectError((Exception)ex);
-                        var msg = ex.Message;
-                        ProjectData.ClearProjectError();
                     }
-                    catch (System.Security.SecurityException ex)
+                    catch (System.Security.SecurityException)
                     {
-                        ProjectData.SetProjectError((Exception)ex);
-                        var msg = ex.Message;
-                        ProjectData.ClearProjectError();
                     }
-                    catch (System.IO.IOException ex)
+                    catch (System.IO.IOException)
                     {
-                        ProjectData.SetProjectError((Exception)ex);
-                        var msg = ex.Message;
                         System.Threading.Thread.Sleep(100);
-                        ProjectData.ClearProjectError();
                     }
-                    i += 1;
+                    attempt += 1;
                 }
-                while (i <= 2);  // IOException several times
+                while (attempt <= 2);
                 result = null;
             }
             return result;
@@ -403,21 +376,21 @@ namespace RenlaLix
         {
             Int32 i = default;
             Int32 result;
-            Int32 p = 0;
-            if (!Int32.TryParse(keys[1], NumberStyles.Integer, CultureInfo.InvariantCulture, out p))
+            Int32 weeks = 0;
+            if (!Int32.TryParse(keys[1], NumberStyles.Integer, CultureInfo.InvariantCulture, out weeks))
                 result = -1;
             else
             {
-                var tempList = new List<IDictionary<String, Object>>();
-                ParseHistoricalPrices(text, tempList);
+                var rows = new List<IDictionary<String, Object>>();
+                ParseHistoricalPrices(text, rows);
                 Int64 totalVol = 0L;
-                foreach (var x in tempList)
+                foreach (var row in rows)
                 {
-                    totalVol += Conversions.ToLong(x["Volume"]);
+                    totalVol += Conversions.ToLong(row["Volume"]);
                     i += 1;
-                    // The newest p weeks are summed; when fewer rows exist, all are summed and i
-                    // stays below p.
-                    if (i == p)
+                    // The newest weeks are summed; when fewer rows exist, all are summed and i
+                    // stays below weeks.
+                    if (i == weeks)
                         break;
                 }
 
@@ -425,12 +398,12 @@ namespace RenlaLix
                     result = -1;
                 else
                 {
-                    // Date is that of the oldest week counted. AverageVolume is set only when a
-                    // full p weeks were found, yet 0 is returned either way, so callers check Day
-                    // against p.
-                    values["Date"] = tempList[i - 1]["Date"];
+                    // Date is that of the oldest week counted. AverageVolume is set only when all
+                    // the weeks asked for were found, yet 0 is returned either way, so callers
+                    // check Day against them.
+                    values["Date"] = rows[i - 1]["Date"];
                     values["Day"] = i;
-                    if (i < p)
+                    if (i < weeks)
                         result = 0;
                     else
                     {
@@ -448,12 +421,12 @@ namespace RenlaLix
             var list = new List<IDictionary<String, Object>>();
             ParseHistoricalPrices(text, list);
             Int32 index = default;
-            foreach (var x in list)
+            foreach (var row in list)
             {
                 index += 1;
                 // Keys are "1", "2", ... in newest-first order; 0 is returned when values already
                 // held entries, even if the file gave no rows.
-                values[index.ToString("D", CultureInfo.InvariantCulture)] = x["Date"];  // TradeDate is DateTime
+                values[index.ToString("D", CultureInfo.InvariantCulture)] = row["Date"];  // TradeDate is DateTime
             }
 
             return values.Count == 0 ? -1 : 0;
@@ -484,9 +457,9 @@ namespace RenlaLix
                     // moves the stamps into exchange-local time before the date comparisons
                     // downstream.
                     DateTime dt = new DateTime(1970, 1, 1);
-                    var gmtoff = JsonHelper.GetJsonObject(json, "chart", "result", 0, "meta", "gmtoffset");
-                    if (gmtoff != null)
-                        dt = dt.AddSeconds(Conversions.ToDouble(gmtoff));
+                    var gmtOffset = JsonHelper.GetJsonObject(json, "chart", "result", 0, "meta", "gmtoffset");
+                    if (gmtOffset != null)
+                        dt = dt.AddSeconds(Conversions.ToDouble(gmtOffset));
                     int n;
                     // Rows are walked from the last timestamp back to the first, so the table is
                     // newest-first; AddKnownValues and GetAggregates rely on this, taking index 0
@@ -509,8 +482,8 @@ namespace RenlaLix
                                 }
                             }
                         }
-                        var tempDict = new Dictionary<String, Object>(StringComparer.OrdinalIgnoreCase) { { "date", stamp }, { "open", opens[n] }, { "high", highs[n] }, { "low", lows[n] }, { "close", closes[n] }, { "volume", volumes[n] }, { "adjClose", adjcloses[n] } };
-                        table.Add(tempDict);
+                        table.Add(new Dictionary<String, Object>(StringComparer.OrdinalIgnoreCase) { { "date", stamp }, { "open", opens[n] }, { "high", highs[n] }, { "low", lows[n] }, { "close", closes[n] }, { "volume", volumes[n] }, { "adjClose", adjcloses[n] } });
+
                     }
                 }
             }
