@@ -14,7 +14,6 @@ namespace RenlaLix
         private static string DataCacheDirectory;
 
         public YahooFinanceOptions()
-            : base()
         {
         }
 
@@ -58,7 +57,7 @@ namespace RenlaLix
         public void GetSynonyms(IDictionary<string, string> synonyms)
         {
             if (synonyms != null)
-                for (int i = 0, loopTo = ColumnSynonyms.GetLength(0) - 1; i <= loopTo; i++)
+                for (int i = 0; i < ColumnSynonyms.GetLength(0); i++)
                     synonyms[ColumnSynonyms[i, 1]] = ColumnSynonyms[i, 0];
         }
 
@@ -151,7 +150,7 @@ namespace RenlaLix
             // shortened form that matches is kept for the neighbour search and the output.
             if ((index < 0)
                 && (statSymbol.IndexOfAny(new[] { '%', '^', '.' }) >= 0))
-                for (int s = 1, loopTo = statSymbol.Length - 1; s <= loopTo; s++)
+                for (int s = 1; s < statSymbol.Length; s++)
                 {
                     index = text.IndexOf(optionCode.Substring(s), StringComparison.Ordinal);
                     if (index >= 0)
@@ -315,8 +314,8 @@ namespace RenlaLix
                 values["Volume"] = ProviderHelper.GetInteger(list[7]);
                 values["OpenInt"] = ProviderHelper.GetInteger(list[8]);
                 values["ImpVol"] = ProviderHelper.GetPercent(list[9]);
-                if (((bid is double)) && (ask is double)) values["Mark"] = (Conversions.ToDouble(bid) + Conversions.ToDouble(ask)) / 2.0;
-                if (((last is double)) && (change is double))
+                if ((bid is double) && (ask is double)) values["Mark"] = (Conversions.ToDouble(bid) + Conversions.ToDouble(ask)) / 2.0;
+                if ((last is double) && (change is double))
                 {
                     double prevClose = Conversions.ToDouble(last) - Conversions.ToDouble(change);
                     if (prevClose != 0d)
@@ -356,7 +355,8 @@ namespace RenlaLix
 
                 // Start new cell
                 string tag = s.Substring(tagStart, 3);
-                if ((string.CompareOrdinal(tag, "<td") == 0))
+                if (string.CompareOrdinal(tag, "<td") == 0)
+
                     values.Add(string.Empty);
 
                 // End of row
@@ -385,8 +385,7 @@ namespace RenlaLix
         private static void FindHtmlNeighborStrikes(string text, string searchBase, string optionCode, IDictionary<string, object> values)
         {
             string optionCodeBase = GetOptionCodeBase(optionCode);
-            if ((optionCodeBase is not null)
-                && !string.IsNullOrEmpty(optionCodeBase))
+            if (!string.IsNullOrEmpty(optionCodeBase))
             {
                 string searchPrefix = searchBase + optionCodeBase;
                 string searchString = searchBase + optionCode;
@@ -401,9 +400,9 @@ namespace RenlaLix
                 while (index >= 0)
                 {
                     string value = text.Substring(index, baseLength);
-                    if ((string.CompareOrdinal(value, searchString) < 0))
+                    if (string.CompareOrdinal(value, searchString) < 0)
                         before = index;
-                    else if ((string.CompareOrdinal(value, searchString) > 0))
+                    else if (string.CompareOrdinal(value, searchString) > 0)
                     {
                         after = index;
                         break;
@@ -412,39 +411,39 @@ namespace RenlaLix
                         found = index;
                     index = text.IndexOf(searchPrefix, index + 1, StringComparison.Ordinal);
                 }
-                double before_Value = default, after_Value = default;
+                double beforeStrike = default, afterStrike = default;
                 if (before >= 0)
                 {
                     // The strike text is the slice of the full code length after the base, e.g.
                     // base "XYZ240119C" and code "XYZ240119C00150000" give "00150000".
-                    before_Value = GetOptionStrike(text.Substring(before + searchPrefix.Length, optionCode.Length - optionCodeBase.Length));
-                    values["Strike-1"] = before_Value;
+                    beforeStrike = GetOptionStrike(text.Substring(before + searchPrefix.Length, optionCode.Length - optionCodeBase.Length));
+                    values["Strike-1"] = beforeStrike;
                 }
                 if (after >= 0)
                 {
-                    after_Value = GetOptionStrike(text.Substring(after + searchPrefix.Length, optionCode.Length - optionCodeBase.Length));
-                    values["Strike+1"] = after_Value;
+                    afterStrike = GetOptionStrike(text.Substring(after + searchPrefix.Length, optionCode.Length - optionCodeBase.Length));
+                    values["Strike+1"] = afterStrike;
                 }
                 if (found >= 0)
                 {
-                    double found_Value = GetOptionStrike(text.Substring(found + searchPrefix.Length, optionCode.Length - optionCodeBase.Length));
-                    values["Strike-0"] = found_Value;
-                    values["Strike+0"] = found_Value;
-                    values["Strike~0"] = found_Value;
+                    double foundStrike = GetOptionStrike(text.Substring(found + searchPrefix.Length, optionCode.Length - optionCodeBase.Length));
+                    values["Strike-0"] = foundStrike;
+                    values["Strike+0"] = foundStrike;
+                    values["Strike~0"] = foundStrike;
                 }
                 else
                 {
-                    if (before_Value > 0d)
-                        values["Strike-0"] = before_Value;
-                    if (after_Value > 0d)
-                        values["Strike+0"] = after_Value;
+                    if (beforeStrike > 0d)
+                        values["Strike-0"] = beforeStrike;
+                    if (afterStrike > 0d)
+                        values["Strike+0"] = afterStrike;
                     // "Strike" must already be in values; GetDataFromFile stores it before calling
                     // here. With no neighbour above, the one below is the nearest strike.
                     double strike = Conversions.ToDouble(values["Strike"]);
-                    if (after < 0 || ((strike - before_Value) < (after_Value - strike)))
-                        values["Strike~0"] = before_Value;
+                    if (after < 0 || ((strike - beforeStrike) < (afterStrike - strike)))
+                        values["Strike~0"] = beforeStrike;
                     else
-                        values["Strike~0"] = after_Value;
+                        values["Strike~0"] = afterStrike;
                 }
             }
         }
@@ -504,7 +503,7 @@ namespace RenlaLix
         private static string ExpDateFileName { get; set; }
 
         private static bool ExpDatesLoaded;
-        private static object CriticalLock = new object();
+        private static object ExpDatesLock = new object();
         private static SortedDictionary<string, string> ExpDates = new SortedDictionary<string, string>();
 
         /// <summary>
@@ -532,7 +531,7 @@ namespace RenlaLix
                     sb.AppendLine();
                 }
 
-                lock (CriticalLock)
+                lock (ExpDatesLock)
                 {
                     File.WriteAllText(ExpDateFileName, sb.ToString());
                 }
@@ -560,7 +559,7 @@ namespace RenlaLix
             if (File.Exists(file))
             {
                 string[] lines;
-                lock (CriticalLock)
+                lock (ExpDatesLock)
                 {
                     lines = File.ReadAllLines(file);
                 }
