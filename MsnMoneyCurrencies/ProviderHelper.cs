@@ -3,11 +3,9 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
 using System.IO;
-using System.Runtime.CompilerServices;
 using System.Security;
 using System.Threading;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 internal class ProviderHelper
 {
@@ -24,17 +22,15 @@ internal class ProviderHelper
         int result;
         if (values.Count == 0)
         {
-            if (!ProviderHelper.DeletedDataFiles.Contains(fileName))
+            if (!DeletedDataFiles.Contains(fileName))
             {
                 try
                 {
                     File.Delete(fileName);
-                    ProviderHelper.DeletedDataFiles.Add(fileName);
+                    DeletedDataFiles.Add(fileName);
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex);
-                    ProjectData.ClearProjectError();
                 }
                 result = -10;
             }
@@ -46,7 +42,7 @@ internal class ProviderHelper
         }
         else
         {
-            ProviderHelper.DeletedDataFiles.Remove(fileName);
+            DeletedDataFiles.Remove(fileName);
             result = 1;
         }
         return result;
@@ -86,19 +82,18 @@ internal class ProviderHelper
             {
                 Thread.Sleep(100);
             }
-            attempt = checked(attempt + 1);
+            attempt++;
         }
         while (attempt <= 2);
         return null;
     }
     internal static void AddSynonyms(IDictionary<string, object> values, string[,] synonyms)
     {
-        int last = synonyms.GetLength(0) - 1;
-        for (int i = 0; i <= last; i = checked(i + 1))
+        for (int i = 0; i < synonyms.GetLength(0); i++)
         {
             if (values.ContainsKey(synonyms[i, 0]))
             {
-                values[synonyms[i, 1]] = RuntimeHelpers.GetObjectValue(values[synonyms[i, 0]]);
+                values[synonyms[i, 1]] = values[synonyms[i, 0]];
             }
         }
     }
@@ -112,7 +107,7 @@ internal class ProviderHelper
             {
                 if (value is string)
                 {
-                    if (ProviderHelper.TryParseNumber(Conversions.ToString(value), out number))
+                    if (TryParseNumber((string)value, out number))
                     {
                         // Names with no space get both "X$" and "X $". Names with spaces get only
                         // "X $".
@@ -129,9 +124,9 @@ internal class ProviderHelper
                     {
                         if (field.IndexOf(' ') < 0)
                         {
-                            values[field + "$"] = RuntimeHelpers.GetObjectValue(value);
+                            values[field + "$"] = value;
                         }
-                        values[field + " $"] = RuntimeHelpers.GetObjectValue(value);
+                        values[field + " $"] = value;
                     }
                 }
             }
@@ -140,7 +135,7 @@ internal class ProviderHelper
     internal static void AddNumberValues(IDictionary<string, object> values)
     {
         // Takes a snapshot first, because the dictionary is written to inside the loop.
-        KeyValuePair<string, object>[] pairs = values.ToArray<KeyValuePair<string, object>>();
+        KeyValuePair<string, object>[] pairs = values.ToArray();
         checked
         {
             for (int i = 0; i < pairs.Length; i++)
@@ -149,7 +144,7 @@ internal class ProviderHelper
                 if (pair.Value is string)
                 {
                     double number;
-                    if (ProviderHelper.TryParseNumber(Conversions.ToString(pair.Value), out number))
+                    if (TryParseNumber((string)pair.Value, out number))
                     {
                         values[pair.Key + "$"] = number;
                         values[pair.Key + " $"] = number;
@@ -159,8 +154,8 @@ internal class ProviderHelper
                 {
                     if (pair.Value is double || pair.Value is int)
                     {
-                        values[pair.Key + "$"] = RuntimeHelpers.GetObjectValue(pair.Value);
-                        values[pair.Key + " $"] = RuntimeHelpers.GetObjectValue(pair.Value);
+                        values[pair.Key + "$"] = pair.Value;
+                        values[pair.Key + " $"] = pair.Value;
                     }
                 }
             }
@@ -168,7 +163,7 @@ internal class ProviderHelper
     }
     internal static void AddNameWithoutSpaces(IDictionary<string, object> values)
     {
-        KeyValuePair<string, object>[] pairs = values.ToArray<KeyValuePair<string, object>>();
+        KeyValuePair<string, object>[] pairs = values.ToArray();
         checked
         {
             for (int i = 0; i < pairs.Length; i++)
@@ -181,7 +176,7 @@ internal class ProviderHelper
                     string name = pair.Key.Replace(" ", "");
                     if (!values.ContainsKey(name))
                     {
-                        values[name] = RuntimeHelpers.GetObjectValue(pair.Value);
+                        values[name] = pair.Value;
                     }
                 }
             }
@@ -204,7 +199,7 @@ internal class ProviderHelper
         }
         else
         {
-            if (ProviderHelper.TryParseNumber(value, out number))
+            if (TryParseNumber(value, out number))
             {
                 result = number;
             }

@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Runtime.CompilerServices;
 namespace RenlaLix
 {
     /// <summary>
@@ -164,8 +163,7 @@ namespace RenlaLix
         {
             if (synonyms != null)
             {
-                int last = ColumnSynonyms.GetLength(0) - 1;
-                for (int i = 0; i <= last; i = checked(i + 1))
+                for (int i = 0; i < ColumnSynonyms.GetLength(0); i++)
                 {
                     // The alternative spelling is the key, so a later entry with the same spelling
                     // replaces an earlier one.
@@ -224,7 +222,7 @@ namespace RenlaLix
                 }
                 else
                 {
-                    MsnMoneyCurrencies.ParseText(fileText, keys[0], values);
+                    ParseText(fileText, keys[0], values);
                     values["Symbol"] = keys[0];
                     // Only "Symbol" was added, so the pair was not found on the page. The first
                     // time this happens for a symbol, the file is deleted and -10 is returned so
@@ -232,19 +230,17 @@ namespace RenlaLix
                     // and 0 is returned, which stops repeated refetching.
                     if (values.Count < 2)
                     {
-                        if (!MsnMoneyCurrencies.DeletedDataFiles.Contains(keys[0]))
+                        if (!DeletedDataFiles.Contains(keys[0]))
                         {
                             try
                             {
                                 File.Delete(fileName);
-                                MsnMoneyCurrencies.DeletedDataFiles.Add(keys[0]);
+                                DeletedDataFiles.Add(keys[0]);
                             }
-                            catch (Exception ex)
+                            catch (Exception)
                             {
                                 // Any failure to delete is swallowed. The symbol is then not
                                 // recorded, so the next failure tries the delete again.
-                                ProjectData.SetProjectError(ex);
-                                ProjectData.ClearProjectError();
                             }
                             result = -10;
                         }
@@ -258,8 +254,8 @@ namespace RenlaLix
                     {
                         // A successful parse clears the symbol's deleted mark, so a later failure
                         // can trigger one more deletion.
-                        MsnMoneyCurrencies.DeletedDataFiles.Remove(keys[0]);
-                        MsnMoneyCurrencies.AddKnownValues(keys, values);
+                        DeletedDataFiles.Remove(keys[0]);
+                        AddKnownValues(keys, values);
                         result = 0;
                     }
                 }
@@ -285,7 +281,7 @@ namespace RenlaLix
                     closePos = text.IndexOf('<', pos);
                     string header = text.Substring(pos, closePos - pos).Replace("\r\n", "").Replace("&nbsp;", " ").Trim();
                     headers.Add(header);
-                    pos = text.IndexOf("<p", checked(pos + 1), StringComparison.Ordinal);
+                    pos = text.IndexOf("<p", pos + 1, StringComparison.Ordinal);
                 }
                 // Each data row begins at an "mcrow" marker and ends at the next one. The last row
                 // ends at "currncs-ad". At most ten cells are read per row.
@@ -296,7 +292,7 @@ namespace RenlaLix
                 while (pos >= 0)
                 {
                     List<string> cells = new List<string>();
-                    endPos = text.IndexOf("mcrow", checked(pos + 1), StringComparison.Ordinal);
+                    endPos = text.IndexOf("mcrow", pos + 1, StringComparison.Ordinal);
                     pos = text.IndexOf("<p", pos, StringComparison.Ordinal);
                     checked
                     {
@@ -344,8 +340,7 @@ namespace RenlaLix
                             for (int i = 0; i <= lastCell; i++)
                             {
                                 string key = headers[i];
-                                object value = RuntimeHelpers.GetObjectValue((i < 2) ? row[i] : ProviderHelper.GetDouble(row[i]));
-                                values[key] = RuntimeHelpers.GetObjectValue(value);
+                                values[key] = (i < 2) ? row[i] : ProviderHelper.GetDouble(row[i]);
                             }
                         }
                     }
@@ -372,29 +367,29 @@ namespace RenlaLix
             // 1.10 and low 1.00 give a change of 0.10 and a fraction of 0.10, not 10.
             if (values.TryGetValue("52 Week Low", out low) && low != null && Conversions.ToDouble(low) > 0.0 && price != null)
             {
-                values["Change from 52-Week Low"] = Conversions.ToDouble(RuntimeHelpers.GetObjectValue(price)) - Conversions.ToDouble(RuntimeHelpers.GetObjectValue(low));
-                values["% Change from 52-Week Low"] = (Conversions.ToDouble(RuntimeHelpers.GetObjectValue(price)) - Conversions.ToDouble(RuntimeHelpers.GetObjectValue(low))) / Conversions.ToDouble(RuntimeHelpers.GetObjectValue(low));
+                values["Change from 52-Week Low"] = Conversions.ToDouble(price) - Conversions.ToDouble(low);
+                values["% Change from 52-Week Low"] = (Conversions.ToDouble(price) - Conversions.ToDouble(low)) / Conversions.ToDouble(low);
             }
             object high = null;
             if (values.TryGetValue("52 Week High", out high) && high != null && Conversions.ToDouble(high) > 0.0 && price != null)
             {
-                values["Change from 52-Week High"] = Conversions.ToDouble(RuntimeHelpers.GetObjectValue(price)) - Conversions.ToDouble(RuntimeHelpers.GetObjectValue(high));
-                values["% Change from 52-Week High"] = (Conversions.ToDouble(RuntimeHelpers.GetObjectValue(price)) - Conversions.ToDouble(RuntimeHelpers.GetObjectValue(high))) / Conversions.ToDouble(RuntimeHelpers.GetObjectValue(high));
+                values["Change from 52-Week High"] = Conversions.ToDouble(price) - Conversions.ToDouble(high);
+                values["% Change from 52-Week High"] = (Conversions.ToDouble(price) - Conversions.ToDouble(high)) / Conversions.ToDouble(high);
             }
             if (low != null && high != null)
             {
                 values["52-Week Range"] = string.Format(CultureInfo.InvariantCulture, "{0} - {1}", new object[]
                 {
-          Conversions.ToDouble(RuntimeHelpers.GetObjectValue(low)).ToString("F4", CultureInfo.InvariantCulture),
-          Conversions.ToDouble(RuntimeHelpers.GetObjectValue(high)).ToString("F4", CultureInfo.InvariantCulture)
+          Conversions.ToDouble(low).ToString("F4", CultureInfo.InvariantCulture),
+          Conversions.ToDouble(high).ToString("F4", CultureInfo.InvariantCulture)
                 });
             }
             object change = null;
             // The previous close is price minus change, and is derived only when both are doubles.
             // Example: 1.10 - 0.02 = 1.08. A zero result is not stored.
-            if (RuntimeHelpers.GetObjectValue(price) is double && values.TryGetValue("Change", out change) && RuntimeHelpers.GetObjectValue(change) is double)
+            if (price is double && values.TryGetValue("Change", out change) && change is double)
             {
-                double previousClose = Conversions.ToDouble(RuntimeHelpers.GetObjectValue(price)) - Conversions.ToDouble(RuntimeHelpers.GetObjectValue(change));
+                double previousClose = Conversions.ToDouble(price) - Conversions.ToDouble(change);
                 if (previousClose != 0.0)
                 {
                     values["PreviousClose"] = previousClose;
