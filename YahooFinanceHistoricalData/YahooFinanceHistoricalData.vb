@@ -174,8 +174,7 @@ Public Class YahooFinanceHistoricalData
         Dim endDateString As String
         Dim dateValue As Date
         If keys.Count > 1 AndAlso String.Equals(keys(1), "TradingDay") Then
-            dateValue = Now
-            dateValue = dateValue.AddDays(-366)
+            dateValue = Now.AddDays(-366)
             startDateString = dateValue.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
         Else
             dateValue = StartDate
@@ -192,8 +191,7 @@ Public Class YahooFinanceHistoricalData
             endDateString = dateValue.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
         End If
         Dim urlTemplate As String = "http://query.yahooapis.com/v1/public/yql?q=select%20*%20from%20yahoo.finance.historicaldata%20where%20symbol%20%3D%20%22{0}%22%20and%20startDate%20%3D%20%22{1}%22%20and%20endDate%20%3D%20%22{2}%22&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys"
-        Dim url As String = String.Format(CultureInfo.InvariantCulture, urlTemplate, keys(0), startDateString, endDateString)
-        Return url
+        Return String.Format(CultureInfo.InvariantCulture, urlTemplate, keys(0), startDateString, endDateString)
     End Function
 
     Public Function GetDataFromFile(ByVal keys As IList(Of String), ByVal values As IDictionary(Of String, Object), ByVal fileName As String) As Integer Implements IDataProvider.GetDataFromFile
@@ -211,13 +209,13 @@ Public Class YahooFinanceHistoricalData
             Return GetAggregates(text, keys, values)
         End If
         Dim prevValues As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        Dim retval As Integer = ParseYqlData(keys, values, fileName, prevValues)
-        If retval = 0 Then
+        Dim result As Integer = ParseYqlData(keys, values, fileName, prevValues)
+        If result = 0 Then
             DeletedDataFiles.Remove(fileName)
             values("Symbol") = keys(0)
             AddKnownValues(values, prevValues)
             Return 0
-        ElseIf retval = -1 AndAlso Not DeletedDataFiles.Contains(fileName) Then
+        ElseIf result = -1 AndAlso Not DeletedDataFiles.Contains(fileName) Then
             Try
                 DeletedDataFiles.Add(fileName)
                 File.Delete(fileName)
@@ -225,8 +223,9 @@ Public Class YahooFinanceHistoricalData
             End Try
             Return -10
         End If
-        Return retval
+        Return result
     End Function
+
 
     Private Shared Sub AddKnownValues(ByVal values As IDictionary(Of String, Object), ByVal prevValues As Dictionary(Of String, Object))
         ' With no previous row, neither Prev columns nor changes are set.
@@ -413,19 +412,19 @@ Public Class YahooFinanceHistoricalData
     End Function
 
     Private Shared Function GetStartDateFromXML(ByVal text As String) As String
-        Const sd As String = "<Date>"
+        Const dateTag As String = "<Date>"
         ' Rows are newest first, so the last Date tag is the oldest day in the file.
         ' GetEndDateFromXML takes the first tag instead.
-        Dim idx As Integer = text.LastIndexOf(sd, StringComparison.Ordinal)
+        Dim idx As Integer = text.LastIndexOf(dateTag, StringComparison.Ordinal)
         If idx < 0 Then Return Nothing
-        Return text.Substring(idx + sd.Length, 10)
+        Return text.Substring(idx + dateTag.Length, 10)
     End Function
 
     Private Shared Function GetEndDateFromXML(ByVal text As String) As String
-        Const sd As String = "<Date>"
-        Dim idx As Integer = text.IndexOf(sd, StringComparison.Ordinal)
+        Const dateTag As String = "<Date>"
+        Dim idx As Integer = text.IndexOf(dateTag, StringComparison.Ordinal)
         If idx < 0 Then Return Nothing
-        Return text.Substring(idx + sd.Length, 10)
+        Return text.Substring(idx + dateTag.Length, 10)
     End Function
 
     Private Shared Sub GetValues(ByVal text As String, ByVal values As IDictionary(Of String, Object))
