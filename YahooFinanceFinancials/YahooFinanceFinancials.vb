@@ -128,10 +128,10 @@ Public Class YahooFinanceFinancials
         End Select
     End Function
 
-    Public Sub Initialize(settings As System.Collections.Generic.IDictionary(Of String, Object)) Implements IDataProvider3.Initialize
+    Public Sub Initialize(settings As IDictionary(Of String, Object)) Implements IDataProvider3.Initialize
     End Sub
 
-    Public Sub GetSynonyms(synonyms As System.Collections.Generic.IDictionary(Of String, String)) Implements IDataProvider3.GetSynonyms
+    Public Sub GetSynonyms(synonyms As IDictionary(Of String, String)) Implements IDataProvider3.GetSynonyms
         For i As Integer = 0 To ColumnSynonyms.GetLength(0) - 1
             ' The key is the display name and the value is the JSON key. Several display names
             ' share one JSON key. A repeated display name keeps the key from its last row.
@@ -139,21 +139,21 @@ Public Class YahooFinanceFinancials
         Next
     End Sub
 
-    Function GetDataKey(keys As System.Collections.Generic.IList(Of String)) As String Implements IDataProvider3.GetDataKey
+    Function GetDataKey(keys As IList(Of String)) As String Implements IDataProvider3.GetDataKey
         If keys Is Nothing OrElse keys.Count = 0 OrElse keys.Count > 3 OrElse String.IsNullOrEmpty(keys(0)) Then Return Nothing
         ' One file per symbol serves all six report types and every column. The report and column
         ' keys matter only when reading.
         Return keys(0) & ".json"
     End Function
 
-    Public Function GetDataUrl(keys As System.Collections.Generic.IList(Of String)) As String Implements IDataProvider3.GetDataUrl
+    Public Function GetDataUrl(keys As IList(Of String)) As String Implements IDataProvider3.GetDataUrl
         If keys Is Nothing OrElse keys.Count = 0 OrElse keys.Count > 3 OrElse String.IsNullOrEmpty(keys(0)) Then Return Nothing
         ' All six statement modules come in one request, matching the single data file per symbol.
         Const UrlFormat As String = "https://query1.finance.yahoo.com/v10/finance/quoteSummary/{0}?modules=incomeStatementHistory,cashflowStatementHistory,balanceSheetHistory,incomeStatementHistoryQuarterly,cashflowStatementHistoryQuarterly,balanceSheetHistoryQuarterly,earnings"
         Return String.Format(CultureInfo.InvariantCulture, UrlFormat, keys(0))
     End Function
 
-    Public Function GetDataFromFile(keys As System.Collections.Generic.IList(Of String), values As System.Collections.Generic.IDictionary(Of String, Object), fileName As String) As Integer Implements IDataProvider3.GetDataFromFile
+    Public Function GetDataFromFile(keys As IList(Of String), values As IDictionary(Of String, Object), fileName As String) As Integer Implements IDataProvider3.GetDataFromFile
         If keys Is Nothing OrElse keys.Count < 2 OrElse keys.Count > 3 OrElse values Is Nothing OrElse String.IsNullOrEmpty(fileName) Then Return -1
         Try
             Dim text As String = GetFileText(fileName)
@@ -239,9 +239,9 @@ Public Class YahooFinanceFinancials
         Return Nothing
     End Function
 
-    Private Shared Sub ParseJson(text As String, reportType As String, column As Integer, values As System.Collections.Generic.IDictionary(Of String, Object))
-        Dim obj As Object = JsonHelper.ParseJson(text)
-        If obj Is Nothing Then Exit Sub
+    Private Shared Sub ParseJson(text As String, reportType As String, column As Integer, values As IDictionary(Of String, Object))
+        Dim json As Object = JsonHelper.ParseJson(text)
+        If json Is Nothing Then Exit Sub
         Dim path As Object()
         Select Case reportType
             Case "bs_q"
@@ -263,26 +263,26 @@ Public Class YahooFinanceFinancials
             Case Else
                 Exit Sub
         End Select
-        Dim dict As System.Collections.Generic.IDictionary(Of String, Object) = JsonHelper.GetJsonDictionary(obj, path)
-        If dict Is Nothing Then Exit Sub
+        Dim statement As IDictionary(Of String, Object) = JsonHelper.GetJsonDictionary(json, path)
+        If statement Is Nothing Then Exit Sub
         Dim value As Object = Nothing
-        For Each pair As KeyValuePair(Of String, Object) In dict
-            Dim d As System.Collections.Generic.IDictionary(Of String, Object) = TryCast(pair.Value, System.Collections.Generic.IDictionary(Of String, Object))
+        For Each pair As KeyValuePair(Of String, Object) In statement
+            Dim field As IDictionary(Of String, Object) = TryCast(pair.Value, IDictionary(Of String, Object))
             ' A field that is not an object becomes 0. An object without "raw" is skipped here and
             ' left to the padding below.
-            If d Is Nothing Then
+            If field Is Nothing Then
                 values(pair.Key) = 0
-            ElseIf d.TryGetValue("raw", value) Then
+            ElseIf field.TryGetValue("raw", value) Then
                 Select Case pair.Key
                     Case "endDate"
                         ' raw holds seconds since the Unix epoch. The result keeps
                         ' DateTimeKind.Utc.
                         values(pair.Key) = New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(CType(value, Integer))
                     Case Else
-                        Dim x As Double
-                        If Double.TryParse(Convert.ToString(value, CultureInfo.InvariantCulture), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, x) Then
+                        Dim amount As Double
+                        If Double.TryParse(Convert.ToString(value, CultureInfo.InvariantCulture), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, amount) Then
                             ' Amounts are scaled to thousands, so a raw 5250000 becomes 5250.
-                            values(pair.Key) = x / 1000.0#
+                            values(pair.Key) = amount / 1000.0#
                         ElseIf "-".Equals(value) Then
                             values(pair.Key) = 0
                         Else
@@ -295,13 +295,13 @@ Public Class YahooFinanceFinancials
         ' Fewer than two entries means no statement was found. Padding is skipped so that the
         ' count check in GetDataFromFile still sees the read as short.
         If values.Count < 2 Then Exit Sub
-        For i As Integer = 0 To YahooFinanceFinancials.ColumnSynonyms.GetLength(0) - 1
-            Select Case YahooFinanceFinancials.ColumnSynonyms(i, 0)
+        For i As Integer = 0 To ColumnSynonyms.GetLength(0) - 1
+            Select Case ColumnSynonyms(i, 0)
                 Case "endDate"
                 Case Else
                     ' Every known key missing from the statement is set to 0, so each period
                     ' returns the same key set.
-                    If Not values.ContainsKey(YahooFinanceFinancials.ColumnSynonyms(i, 0)) Then values(YahooFinanceFinancials.ColumnSynonyms(i, 0)) = 0
+                    If Not values.ContainsKey(ColumnSynonyms(i, 0)) Then values(ColumnSynonyms(i, 0)) = 0
             End Select
         Next
     End Sub
@@ -310,45 +310,45 @@ Public Class YahooFinanceFinancials
     ''' Keys written here are table labels such as "Total Assets", not JSON names. Text between tags
     ''' is appended only inside a td or th, so markup nested in a cell joins its text pieces.
     ''' </summary>
-    Private Shared Sub ParseHtml(text As String, column As Integer, values As System.Collections.Generic.IDictionary(Of String, Object))
-        Dim val As StringBuilder = New StringBuilder()
+    Private Shared Sub ParseHtml(text As String, column As Integer, values As IDictionary(Of String, Object))
+        Dim cell As StringBuilder = New StringBuilder()
         Dim row As List(Of String) = New List(Of String)()
-        Dim values_on As Boolean = False
+        Dim inCell As Boolean = False
         Dim count As Integer = 0
         Dim i As Integer = text.IndexOf("<"c)
         Dim j As Integer = i - 1
         While (i >= 0)
-            If values_on AndAlso i > j + 1 Then val.Append(Trim(text.Substring(j + 1, i - j - 1)))
+            If inCell AndAlso i > j + 1 Then cell.Append(Trim(text.Substring(j + 1, i - j - 1)))
             ' Tags are told apart only by their first four characters, lower-cased.
             Select Case Mid(text, i + 1, 4).ToLowerInvariant()
                 Case "<td ", "<td>", "<th ", "<th>"
-                    val.Clear()
-                    values_on = True
+                    cell.Clear()
+                    inCell = True
                 Case "<tr ", "<tr>"
                     count += 1
                     row.Clear()
-                    values_on = False
+                    inCell = False
                 Case "</td", "</th"
-                    row.Add(val.ToString())
-                    values_on = False
+                    row.Add(cell.ToString())
+                    inCell = False
                 Case "</tr"
                     If row.Count > 2 Then
 
                         ' Only rows with more than two cells are used. Column n reads row(n), with
                         ' the label in row(0). For {"Total Assets", "1,000", "900"}, column 2
                         ' gives Integer 900.
-                        Dim v As String = FormatName(row(0))
-                        If Not String.IsNullOrEmpty(v) Then
-                            If column < row.Count Then values(v) = FormatValue(row(column))
+                        Dim label As String = FormatName(row(0))
+                        If Not String.IsNullOrEmpty(label) Then
+                            If column < row.Count Then values(label) = FormatValue(row(column))
                         Else
                             ' With a blank first cell, the label and all values shift right by
                             ' one.
-                            v = FormatName(row(1)) '1st column was empty
-                            If Not String.IsNullOrEmpty(v) AndAlso column < row.Count - 1 Then values(v) = FormatValue(row(column + 1))
+                            label = FormatName(row(1)) '1st column was empty
+                            If Not String.IsNullOrEmpty(label) AndAlso column < row.Count - 1 Then values(label) = FormatValue(row(column + 1))
                         End If
                     End If
                     row.Clear()
-                    values_on = False
+                    inCell = False
                 Case "<tab"
                     count = 0
             End Select
@@ -376,14 +376,15 @@ Public Class YahooFinanceFinancials
         ' Integer 1234. "(1,234)", rewritten as "-1,234", fails here and returns Double -1234.
         ' Values too large for Integer also fall through to Double.
         If Integer.TryParse(s, NumberStyles.AllowThousands, CultureInfo.InvariantCulture, i) Then Return i
-        Dim dbl As Double
-        If Double.TryParse(s, NumberStyles.Number, CultureInfo.InvariantCulture, dbl) Then Return dbl
+        Dim number As Double
+        If Double.TryParse(s, NumberStyles.Number, CultureInfo.InvariantCulture, number) Then Return number
         Dim dt As DateTime
         If DateTime.TryParseExact(s, "MMM d, yyyy", CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, dt) Then Return dt
 
         ' "12.5%" becomes 0.125.
-        If s.EndsWith("%", StringComparison.Ordinal) AndAlso Double.TryParse(s.Substring(0, s.Length - 1), NumberStyles.Number, CultureInfo.InvariantCulture, dbl) Then
-            Return dbl / 100
+        If s.EndsWith("%", StringComparison.Ordinal) AndAlso Double.TryParse(s.Substring(0, s.Length - 1), NumberStyles.Number, CultureInfo.InvariantCulture, number) Then
+            Return number / 100
+
         End If
 
         ' "N/A" gives Nothing and "-" gives 0. Any other unparsed text is returned as is.
