@@ -5,7 +5,7 @@ Imports System.Threading
 Friend Class ProviderHelper
     ' This variable keeps information about deleted files; this allows
     ' to track invalid symbols and avoid periodic symbols updates (reads).
-    Private Shared DeletedDataFiles As New System.Collections.Generic.HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+    Private Shared DeletedDataFiles As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
     ' This function checks if the dictionary with data is empty.
     ' If it is the case, then the data file is removed (if not already) and
@@ -43,7 +43,7 @@ Friend Class ProviderHelper
         ' The read is tried up to three times. Only errors caught by the IOException branch wait
         ' 100 ms first, and the more specific ones retry at once. After three failures Nothing is
         ' returned, and other exception types propagate.
-        For td As Integer = 0 To 2
+        For attempt As Integer = 0 To 2
             Try
                 Return File.ReadAllText(fileName)
             Catch ex As FileNotFoundException
@@ -80,7 +80,7 @@ Friend Class ProviderHelper
                 Dim s As String = TryCast(value, String)
                 If s IsNot Nothing Then
                     Dim d As Double
-                    If TryParseNumber(CStr(value), d) Then
+                    If TryParseNumber(s, d) Then
                         If name.IndexOf(" "c) < 0 Then
                             values(name & "$") = d
                         End If
@@ -103,7 +103,8 @@ Friend Class ProviderHelper
             Dim s As String = TryCast(kvp.Value, String)
             If s IsNot Nothing Then
                 Dim d As Double
-                If TryParseNumber(CStr(kvp.Value), d) Then
+                If TryParseNumber(s, d) Then
+
                     values(kvp.Key & "$") = d
                     values(kvp.Key & " $") = d
                 End If

@@ -99,7 +99,8 @@ Public Class YahooFinanceIndustry : Implements IDataProvider3
     'IDataProvider3 interface
 
 #Region "GetSynonyms"
-    Public Sub GetSynonyms(synonyms As System.Collections.Generic.IDictionary(Of String, String)) Implements IDataProvider3.GetSynonyms
+    Public Sub GetSynonyms(synonyms As IDictionary(Of String, String)) Implements IDataProvider3.GetSynonyms
+
     End Sub
 #End Region
 
