@@ -128,8 +128,8 @@ Public Class MsnMoneyOptions
             Return -1
         End If
 
-        Dim Text As String = ProviderHelper.GetFileText(fileName)
-        If (String.IsNullOrEmpty(Text)) Then
+        Dim text As String = ProviderHelper.GetFileText(fileName)
+        If (String.IsNullOrEmpty(text)) Then
             Return -10
         End If
 
@@ -146,21 +146,21 @@ Public Class MsnMoneyOptions
         values("Strike") = strike
         values("Type") = optionType
 
-        Dim n As Integer
+        Dim section As Integer
         ' Only "CALL" or "PUT" can locate a section. Any other type is handled like a reply that
         ' lacks the section.
         Select Case optionType
             Case "CALL"
-                n = Text.IndexOf("""C"":[", StringComparison.Ordinal)
+                section = text.IndexOf("""C"":[", StringComparison.Ordinal)
             Case "PUT"
-                n = Text.IndexOf("""P"":[", StringComparison.Ordinal)
+                section = text.IndexOf("""P"":[", StringComparison.Ordinal)
             Case Else
-                n = -1
+                section = -1
         End Select
         ' The first miss for a file deletes it and returns -10. A later miss, once the name is
         ' recorded, keeps the file and flags the values as static. If the delete throws, the name
         ' is not recorded and the next read tries again.
-        If (n < 0) Then
+        If (section < 0) Then
             If (Not DeletedDataFiles.Contains(fileName)) Then
                 Try
                     File.Delete(fileName)
@@ -180,25 +180,25 @@ Public Class MsnMoneyOptions
         ' The strike is written with two decimals, so 10 becomes "price":"10.00". The reply must
         ' use the same form, or the strike is treated as absent. The search starts at the section,
         ' so earlier entries are skipped.
-        Dim s As String = """price"":""" & strike.ToString("F2", CultureInfo.InvariantCulture) & """"
-        Dim k As Integer = Text.IndexOf(s, n, StringComparison.Ordinal)
+        Dim priceText As String = """price"":""" & strike.ToString("F2", CultureInfo.InvariantCulture) & """"
+        Dim index As Integer = text.IndexOf(priceText, section, StringComparison.Ordinal)
         ' A call's strike lies before the put section, which FindNeighborStrikesByScan assumes too.
-        Dim p As Integer = Text.IndexOf("""P"":[", StringComparison.Ordinal)
-        If optionType = "CALL" AndAlso p >= 0 AndAlso k > p Then k = -1
+        Dim putSection As Integer = text.IndexOf("""P"":[", StringComparison.Ordinal)
+        If optionType = "CALL" AndAlso putSection >= 0 AndAlso index > putSection Then index = -1
         ' With no exact strike, only the neighbouring strikes are reported and the values are
         ' flagged as static.
-        If (k < 0) Then
+        If (index < 0) Then
             values("rtd_StaticValues") = 1
-            FindNeighborStrikesByScan(Text, optionType, strike, values)
+            FindNeighborStrikesByScan(text, optionType, strike, values)
 
             Return 0
         End If
 
         ' Back up to the brace that opens this option's object. The slice up to the next closing
         ' brace assumes the object holds no nested braces.
-        k = Text.Substring(0, k).LastIndexOf("{", StringComparison.Ordinal)
-        GetValues(Text.Substring(k, Text.IndexOf("}", k, StringComparison.Ordinal) - k + 1), values)
-        FindNeighborStrikes(Text, k, values)
+        index = text.Substring(0, index).LastIndexOf("{", StringComparison.Ordinal)
+        GetValues(text.Substring(index, text.IndexOf("}", index, StringComparison.Ordinal) - index + 1), values)
+        FindNeighborStrikes(text, index, values)
 
         Return 0
     End Function ' GetDataFromFile
@@ -250,17 +250,17 @@ Public Class MsnMoneyOptions
     ''' Strike+1 and ends the scan.
     ''' </summary>
     Private Shared Sub FindNeighborStrikesByScan(ByVal text As String, ByVal optionType As String, ByVal strike As Double, ByVal values As IDictionary(Of String, Object))
-        Dim s As String = """price"":"""
-        Dim n As Integer
-        Dim n2 As Integer
+        Dim priceTag As String = """price"":"""
+        Dim index As Integer
+        Dim sectionEnd As Integer
         ' Calls are bounded by the start of the put section. Puts run to the end of the text.
         Select Case optionType
             Case "CALL"
-                n = text.IndexOf("""C"":[", StringComparison.Ordinal)
-                n2 = text.IndexOf("""P"":[", StringComparison.Ordinal)
+                index = text.IndexOf("""C"":[", StringComparison.Ordinal)
+                sectionEnd = text.IndexOf("""P"":[", StringComparison.Ordinal)
             Case "PUT"
-                n = text.IndexOf("""P"":[", StringComparison.Ordinal)
-                n2 = text.Length - 1
+                index = text.IndexOf("""P"":[", StringComparison.Ordinal)
+                sectionEnd = text.Length - 1
             Case Else
                 Return
         End Select
@@ -269,11 +269,11 @@ Public Class MsnMoneyOptions
         Dim strikeUp As Double
         Dim strikeEq As Double
 
-        n = text.IndexOf(s, n, StringComparison.Ordinal)
-        While (n >= 0) AndAlso (n < n2)
-            n += s.Length
+        index = text.IndexOf(priceTag, index, StringComparison.Ordinal)
+        While (index >= 0) AndAlso (index < sectionEnd)
+            index += priceTag.Length
             Dim d As Double
-            If (Double.TryParse(text.Substring(n, text.IndexOf(""""c, n) - n), NumberStyles.Number, CultureInfo.InvariantCulture, d)) Then
+            If (Double.TryParse(text.Substring(index, text.IndexOf(""""c, index) - index), NumberStyles.Number, CultureInfo.InvariantCulture, d)) Then
                 If (d < strike) Then
                     strikeDown = d
                 ElseIf (d > strike) Then
@@ -283,7 +283,7 @@ Public Class MsnMoneyOptions
                     strikeEq = d
                 End If
             End If
-            n = text.IndexOf(s, n, StringComparison.Ordinal)
+            index = text.IndexOf(priceTag, index, StringComparison.Ordinal)
         End While
 
         ' Zero means no strike was found on that side, so nothing is written.
@@ -318,10 +318,10 @@ Public Class MsnMoneyOptions
             values("Strike+0") = strikeUp
         End If
 
-        Dim s0 As Double = values("Strike")
+        Dim requestedStrike As Double = values("Strike")
         ' Strike~0 takes the nearer neighbour, and ties go up. Strike 11 between 10 and 12.5 gives
         ' 10; strike 11 between 10 and 12 gives 12. A strike above all others gives the highest.
-        If strikeUp = 0 OrElse (strikeDown > 0 AndAlso s0 - strikeDown < strikeUp - s0) Then
+        If strikeUp = 0 OrElse (strikeDown > 0 AndAlso requestedStrike - strikeDown < strikeUp - requestedStrike) Then
             values("Strike~0") = strikeDown
         Else
             values("Strike~0") = strikeUp
@@ -614,26 +614,26 @@ Friend Class ProviderHelper
     ''' last character is stripped, so "1.5MB" fails to parse.
     ''' </summary>
     Friend Shared Function TryParseNumber(ByVal value As String, ByRef v As Double) As Boolean
-        Dim m As Double = 1
+        Dim multiplier As Double = 1
         If (value.EndsWith("B", StringComparison.Ordinal)) Then
-            m = 1000000000
+            multiplier = 1000000000
             value = value.Remove(value.Length - 1)
         ElseIf (value.EndsWith("M", StringComparison.Ordinal)) Then
-            m = 1000000
+            multiplier = 1000000
             value = value.Remove(value.Length - 1)
         ElseIf (value.EndsWith("K", StringComparison.Ordinal)) Then
-            m = 1000
+            multiplier = 1000
             value = value.Remove(value.Length - 1)
         ElseIf (value.EndsWith("T", StringComparison.Ordinal)) Then
-            m = 1000000000000
+            multiplier = 1000000000000
             value = value.Remove(value.Length - 1)
         ElseIf (value.EndsWith("%", StringComparison.Ordinal)) Then
-            m = 0.01
+            multiplier = 0.01
             value = value.Remove(value.Length - 1)
         End If
 
         If (Double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, v)) Then
-            v = v * m
+            v = v * multiplier
             Return True
         End If
 

@@ -39,7 +39,7 @@ Public Class OptionHelper
             '3	Strike	   10
             '4	OptionType  C
 
-            Dim tempDate As Double = 0
+            Dim serialDate As Double = 0
             If (Not DateTime.TryParseExact(keys(1), _
                 {"yyyy-MM-dd", _
                  "yyMMdd", _
@@ -50,11 +50,11 @@ Public Class OptionHelper
 
                 ' A number is taken as an OLE Automation date, the spreadsheet serial form, so
                 ' 41685 is 2014-02-15.
-                If (Not Double.TryParse(keys(1), NumberStyles.Float, CultureInfo.InvariantCulture, tempDate)) Then
+                If (Not Double.TryParse(keys(1), NumberStyles.Float, CultureInfo.InvariantCulture, serialDate)) Then
                     Return
                 End If
 
-                expDate = DateTime.FromOADate(tempDate)
+                expDate = DateTime.FromOADate(serialDate)
             End If
 
             ' The type accepts C, CALL, P or PUT in any case and is normalised to CALL or PUT.
