@@ -66,17 +66,17 @@ namespace RenlaLix
             if ((keys == null)
                 || (keys.Count == 0))
                 return null;
+            string code = null;
             string symbol = null;
-            string statSymbol = null;
             DateTime expDate = default;
             double strike = default;
-            string type = null;
-            OptionHelper.GetOptionParameters(keys, ref symbol, ref statSymbol, ref expDate, ref strike, ref type);
-            if (string.IsNullOrEmpty(statSymbol))
+            string optionType = null;
+            OptionHelper.GetOptionParameters(keys, ref code, ref symbol, ref expDate, ref strike, ref optionType);
+            if (string.IsNullOrEmpty(symbol))
                 return null;
             // Cache file name is stock symbol, expiration as yyMMdd and ".json", so all strikes of
             // one expiry share one file.
-            return OptionHelper.GetStockSymbol(statSymbol) + "-" + expDate.ToString("yyMMdd", CultureInfo.InvariantCulture) + ".json";
+            return OptionHelper.GetStockSymbol(symbol) + "-" + expDate.ToString("yyMMdd", CultureInfo.InvariantCulture) + ".json";
         }
 
         private static HashSet<string> DeletedDataFiles = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
@@ -86,22 +86,22 @@ namespace RenlaLix
             if ((keys == null)
                 || (keys.Count == 0))
                 return null;
+            string code = null;
             string symbol = null;
-            string statSymbol = null;
             DateTime expDate = default;
             double strike = default;
-            string type = null;
-            OptionHelper.GetOptionParameters(keys, ref symbol, ref statSymbol, ref expDate, ref strike, ref type);
-            if (string.IsNullOrEmpty(statSymbol))
+            string optionType = null;
+            OptionHelper.GetOptionParameters(keys, ref code, ref symbol, ref expDate, ref strike, ref optionType);
+            if (string.IsNullOrEmpty(symbol))
                 return null;
             // A trailing "7" marks the mini contract: it is dropped from the path symbol and
             // "size=mini" is added to the query.
             string stockSymbol;
-            if ((statSymbol.Length > 1)
-                && statSymbol.EndsWith("7", StringComparison.Ordinal))
-                stockSymbol = statSymbol.Substring(0, statSymbol.Length - 1);
+            if ((symbol.Length > 1)
+                && symbol.EndsWith("7", StringComparison.Ordinal))
+                stockSymbol = symbol.Substring(0, symbol.Length - 1);
             else
-                stockSymbol = statSymbol;
+                stockSymbol = symbol;
             var queryString = new StringBuilder();
             queryString.Append("http://query1.finance.yahoo.com/v7/finance/options/");
             queryString.Append(stockSymbol);
@@ -111,8 +111,8 @@ namespace RenlaLix
             queryString.Append("date=");
             queryString.Append(yahooDate);
             separator = "&";
-            if ((statSymbol.Length > 1)
-                && statSymbol.EndsWith("7", StringComparison.Ordinal))
+            if ((symbol.Length > 1)
+                && symbol.EndsWith("7", StringComparison.Ordinal))
             {
                 queryString.Append(separator);
                 queryString.Append("size=mini");
@@ -127,13 +127,13 @@ namespace RenlaLix
                 || (values == null)
                 || string.IsNullOrEmpty(fileName))
                 return -1;
+            string code = null;
             string symbol = null;
-            string statSymbol = null;
             DateTime expDate = default;
             double strike = default;
-            string type = null;
-            OptionHelper.GetOptionParameters(keys, ref symbol, ref statSymbol, ref expDate, ref strike, ref type);
-            if (string.IsNullOrEmpty(statSymbol))
+            string optionType = null;
+            OptionHelper.GetOptionParameters(keys, ref code, ref symbol, ref expDate, ref strike, ref optionType);
+            if (string.IsNullOrEmpty(symbol))
                 return 0;
             string text = ProviderHelper.GetFileText(fileName);
             if (string.IsNullOrEmpty(text))
@@ -143,14 +143,14 @@ namespace RenlaLix
             bool isJson = text.StartsWith("{", StringComparison.Ordinal);
             if (!isJson)
                 SaveExpirationDates(text, fileName);
-            string optionCode = OptionHelper.GetYahooOptionCode(statSymbol, expDate, strike, type);
+            string optionCode = OptionHelper.GetYahooOptionCode(symbol, expDate, strike, optionType);
             int index = text.IndexOf(optionCode, StringComparison.Ordinal);
             // Symbols containing '%', '^' or '.' may appear in the file with a shorter root, so
             // leading characters are dropped one at a time until the code is found. The first
             // shortened form that matches is kept for the neighbour search and the output.
             if ((index < 0)
-                && (statSymbol.IndexOfAny(new[] { '%', '^', '.' }) >= 0))
-                for (int s = 1; s < statSymbol.Length; s++)
+                && (symbol.IndexOfAny(new[] { '%', '^', '.' }) >= 0))
+                for (int s = 1; s < symbol.Length; s++)
                 {
                     index = text.IndexOf(optionCode.Substring(s), StringComparison.Ordinal);
                     if (index >= 0)
@@ -159,14 +159,14 @@ namespace RenlaLix
                         break;
                     }
                 }
-            values["OptionSymbol"] = statSymbol;
+            values["OptionSymbol"] = symbol;
             values["OptionCode"] = optionCode;
             // A trailing "7" or "1" on the requested symbol is removed for the plain stock symbol,
             // so "XYZ7" is reported as "XYZ".
-            values["Symbol"] = statSymbol.EndsWith("7", StringComparison.Ordinal) || statSymbol.EndsWith("1", StringComparison.Ordinal) ? statSymbol.Substring(0, statSymbol.Length - 1) : statSymbol;
+            values["Symbol"] = symbol.EndsWith("7", StringComparison.Ordinal) || symbol.EndsWith("1", StringComparison.Ordinal) ? symbol.Substring(0, symbol.Length - 1) : symbol;
             values["ExpDate"] = expDate;
             values["Strike"] = strike;
-            values["Type"] = type;
+            values["Type"] = optionType;
             // No row for this contract: only neighbour strikes can be reported. If even a
             // neighbour was found the values are flagged static; otherwise the cached file is
             // deleted once so a fresh download follows, and the name is remembered so later
