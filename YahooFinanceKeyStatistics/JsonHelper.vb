@@ -26,7 +26,7 @@ Friend NotInheritable Class JsonHelper
         Dim dataValue As Object = Nothing
         Dim dataName As String = Nothing
         Dim ch As Char
-        Dim obj As Object = Nothing
+        Dim container As Object = Nothing
         Dim startIndex As Integer = 0
 
         For i As Integer = 0 To json.Length - 1
@@ -82,21 +82,21 @@ Friend NotInheritable Class JsonHelper
                     Case "["c, "{"c
 
                         If ch = "["c Then
-                            obj = New List(Of Object)
+                            container = New List(Of Object)
                         Else
-                            obj = New Dictionary(Of String, Object)
+                            container = New Dictionary(Of String, Object)
                         End If
 
                         ' The first container opened becomes the result. Nested ones are attached
                         ' to their parent before being pushed.
                         If dataStack.Count = 0 Then
-                            output = obj
+                            output = container
                         ElseIf TypeOf dataStack(dataStack.Count - 1) Is IDictionary(Of String, Object) Then
-                            CType(dataStack(dataStack.Count - 1), IDictionary(Of String, Object))(dataName) = obj
+                            CType(dataStack(dataStack.Count - 1), IDictionary(Of String, Object))(dataName) = container
                         ElseIf TypeOf dataStack(dataStack.Count - 1) Is List(Of Object) Then
-                            CType(dataStack(dataStack.Count - 1), IList(Of Object)).Add(obj)
+                            CType(dataStack(dataStack.Count - 1), IList(Of Object)).Add(container)
                         End If
-                        dataStack.Add(obj)
+                        dataStack.Add(container)
                         startIndex = i + 1
                         ' Cleared so the parent's key is not reused inside the new container.
                         dataName = Nothing
@@ -195,7 +195,7 @@ Friend NotInheritable Class JsonHelper
     End Sub
 
     Public Shared Sub AddJsonToDictionary(row As IDictionary(Of String, Object), json As IDictionary(Of String, Object))
-        JsonHelper.AddJsonToDictionary(row, json, True)
+        AddJsonToDictionary(row, json, True)
     End Sub
 
     ''' <summary>
@@ -211,17 +211,17 @@ Friend NotInheritable Class JsonHelper
                 If includeListValues Then
                     Dim list = CType(kvp.Value, IList(Of Object))
                     For i As Integer = 0 To list.Count - 1
-                        Dim obj = list(i)
-                        If obj Is Nothing OrElse TypeOf obj Is IList(Of Object) OrElse Not TypeOf obj Is IDictionary(Of String, Object) Then
+                        Dim item = list(i)
+                        If item Is Nothing OrElse TypeOf item Is IList(Of Object) OrElse Not TypeOf item Is IDictionary(Of String, Object) Then
                             'skip
                         Else
-                            For Each kvp2 In CType(obj, IDictionary(Of String, Object))
-                                If kvp2.Value Is Nothing Then
-                                    row(kvp.Key & "_" & i.ToString("G", CultureInfo.InvariantCulture) & "_" & kvp2.Key) = kvp2.Value
-                                ElseIf TypeOf kvp2.Value Is IList(Of Object) OrElse TypeOf kvp2.Value Is IDictionary(Of String, Object) Then
+                            For Each field In CType(item, IDictionary(Of String, Object))
+                                If field.Value Is Nothing Then
+                                    row(kvp.Key & "_" & i.ToString("G", CultureInfo.InvariantCulture) & "_" & field.Key) = field.Value
+                                ElseIf TypeOf field.Value Is IList(Of Object) OrElse TypeOf field.Value Is IDictionary(Of String, Object) Then
                                     'skip
                                 Else
-                                    row(kvp.Key & "_" & i.ToString("G", CultureInfo.InvariantCulture) & "_" & kvp2.Key) = kvp2.Value
+                                    row(kvp.Key & "_" & i.ToString("G", CultureInfo.InvariantCulture) & "_" & field.Key) = field.Value
                                 End If
                             Next
                         End If
@@ -233,13 +233,13 @@ Friend NotInheritable Class JsonHelper
                 If dict.Count = 0 Then
                     row(kvp.Key) = Nothing
                 Else
-                    For Each kvp2 In dict
-                        If kvp2.Value Is Nothing Then
-                            row(kvp.Key & "_" & kvp2.Key) = kvp2.Value
-                        ElseIf TypeOf kvp2.Value Is IList(Of Object) OrElse TypeOf kvp2.Value Is IDictionary(Of String, Object) Then
+                    For Each field In dict
+                        If field.Value Is Nothing Then
+                            row(kvp.Key & "_" & field.Key) = field.Value
+                        ElseIf TypeOf field.Value Is IList(Of Object) OrElse TypeOf field.Value Is IDictionary(Of String, Object) Then
                             'skip
                         Else
-                            row(kvp.Key & "_" & kvp2.Key) = kvp2.Value
+                            row(kvp.Key & "_" & field.Key) = field.Value
                         End If
                     Next
                 End If
@@ -300,11 +300,11 @@ Friend NotInheritable Class JsonHelper
             Return
         End If
 
-        Dim dataStack As New List(Of JsonHelper.JsonElementInfo)
+        Dim dataStack As New List(Of JsonElementInfo)
         Dim insideString As Boolean = False
         Dim dataName As String = Nothing
         Dim ch As Char
-        Dim obj As JsonHelper.JsonElementInfo = Nothing
+        Dim element As JsonElementInfo = Nothing
         Dim startIndex As Integer = 0
         For i As Integer = 0 To json.Length - 1
             ch = json.Chars(i)
@@ -355,12 +355,12 @@ Friend NotInheritable Class JsonHelper
 
                     Case "["c, "{"c
 
-                        obj = New JsonHelper.JsonElementInfo
-                        obj.Parent = If(dataStack.Count = 0, "", dataStack(dataStack.Count - 1).FullName & "_")
+                        element = New JsonElementInfo
+                        element.Parent = If(dataStack.Count = 0, "", dataStack(dataStack.Count - 1).FullName & "_")
                         If ch = "["c Then
-                            obj.IsArray = True
+                            element.IsArray = True
                         End If
-                        dataStack.Add(obj)
+                        dataStack.Add(element)
                         startIndex = i + 1
 
                 End Select
@@ -375,11 +375,11 @@ Friend NotInheritable Class JsonHelper
     ''' The "-" placeholder, quoted or not, becomes Nothing.
     ''' </summary>
     Friend Shared Function GetJsonFinanceTypedValue(s As String) As Object
-        Dim obj As Object = GetJsonTypedValue(s)
-        If "-".Equals(obj) Then
+        Dim value As Object = GetJsonTypedValue(s)
+        If "-".Equals(value) Then
             Return Nothing
         End If
-        Return obj
+        Return value
     End Function
 
     ''' <summary>
@@ -436,10 +436,10 @@ Friend NotInheritable Class JsonHelper
         End If
         ' Two hyphens, the first not at the start, are tried as a date. Negative numbers were
         ' already taken by the Integer parse.
-        Dim ix As Integer = s.IndexOf("-"c)
-        If ix > 0 AndAlso s.LastIndexOf("-"c) > ix Then
+        Dim hyphen As Integer = s.IndexOf("-"c)
+        If hyphen > 0 AndAlso s.LastIndexOf("-"c) > hyphen Then
             Dim dt As DateTime
-            If DateTime.TryParseExact(s, New String() {"yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss"}, CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dt) Then
+            If DateTime.TryParseExact(s, New String() {"yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then
                 Return dt
             Else
                 Return s
@@ -449,10 +449,10 @@ Friend NotInheritable Class JsonHelper
             ' zone offset, which is left out. Long.Parse throws if the rest is not a plain integer.
             Dim ms As String = s.Substring(7, s.Length - 10)
             If ms.IndexOfAny(New Char() {"+"c, "-"c}, 1) > 0 Then ms = ms.Remove(ms.IndexOfAny(New Char() {"+"c, "-"c}, 1))
-            Dim dl As Long = Long.Parse(ms, NumberStyles.Integer, CultureInfo.InvariantCulture)
+            Dim milliseconds As Long = Long.Parse(ms, NumberStyles.Integer, CultureInfo.InvariantCulture)
             ' 621355968000000000 ticks is 1970-01-01 00:00. The result has
             ' DateTimeKind.Unspecified.
-            Return New DateTime(621355968000000000).AddMilliseconds(dl)
+            Return New DateTime(621355968000000000).AddMilliseconds(milliseconds)
         Else
             Return s
         End If

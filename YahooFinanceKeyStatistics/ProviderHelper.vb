@@ -16,8 +16,7 @@ Friend Class ProviderHelper
     ''' -10. Later empty results return 0 and set rtd_StaticValues to 1.
     ''' </summary>
     Friend Shared Function CheckFileValues(fileName As String, values As IDictionary(Of String, Object)) As Integer
-        Dim len = values.Count
-        If len = 0 Then
+        If values.Count = 0 Then
             If Not DeletedDataFiles.Contains(fileName) Then
                 Try
                     File.Delete(fileName)
@@ -45,15 +44,15 @@ Friend Class ProviderHelper
         ' waiting.
         For tryCount = 0 To 2
             Try
-                Dim text As String = File.ReadAllText(fileName)
-                Return text
-            Catch ex1 As FileNotFoundException
-            Catch ex2 As DirectoryNotFoundException
-            Catch ex3 As NotSupportedException
+                Return File.ReadAllText(fileName)
+            Catch ex As FileNotFoundException
+            Catch ex As DirectoryNotFoundException
+            Catch ex As NotSupportedException
                 'fileName contains a colon (:) in the middle of the string, fileName is invalid
-            Catch ex4 As UnauthorizedAccessException
-            Catch ex5 As SecurityException
-            Catch ex6 As IOException
+            Catch ex As UnauthorizedAccessException
+            Catch ex As SecurityException
+            Catch ex As IOException
+
                 Thread.Sleep(100)
             End Try
         Next
@@ -80,31 +79,31 @@ Friend Class ProviderHelper
     ''' </summary>
     Friend Shared Sub AddNumberValues(values As IDictionary(Of String, Object), fields As IList(Of String))
         Dim name As String
-        Dim obj As Object
+        Dim value As Object
         Dim v As Double
         For Each name In fields
-            obj = Nothing
-            If (values.TryGetValue(name, obj) AndAlso Not (obj Is Nothing)) Then
-                If TypeOf obj Is String Then
-                    If TryParseNumber(CStr(obj), v) Then
+            value = Nothing
+            If (values.TryGetValue(name, value) AndAlso Not (value Is Nothing)) Then
+                If TypeOf value Is String Then
+                    If TryParseNumber(value, v) Then
                         If name.IndexOf(" "c) < 0 Then values(name & "$") = v
                         values(name & " $") = v
                     End If
-                ElseIf TypeOf obj Is Double OrElse TypeOf obj Is Integer Then
-                    If name.IndexOf(" "c) < 0 Then values(name & "$") = obj
-                    values(name & " $") = obj
+                ElseIf TypeOf value Is Double OrElse TypeOf value Is Integer Then
+                    If name.IndexOf(" "c) < 0 Then values(name & "$") = value
+                    values(name & " $") = value
                 End If
             End If
         Next
     End Sub
 
     Friend Shared Sub AddNumberValues(values As IDictionary(Of String, Object))
-        Dim t As KeyValuePair(Of String, Object)()
+        Dim pairs As KeyValuePair(Of String, Object)()
         Dim v As Double
         ' Snapshot first, because adding keys while enumerating the dictionary itself throws. The
         ' "$" keys added here are not visited in this pass.
-        t = values.ToArray()
-        For Each kvp In t
+        pairs = values.ToArray()
+        For Each kvp In pairs
             If TypeOf kvp.Value Is String Then
                 If TryParseNumber(CStr(kvp.Value), v) Then
                     values(kvp.Key & "$") = v
@@ -122,10 +121,10 @@ Friend Class ProviderHelper
     ''' "MarketCap$" only if absent.
     ''' </summary>
     Friend Shared Sub AddNameWithoutSpaces(values As IDictionary(Of String, Object))
-        Dim t As KeyValuePair(Of String, Object)()
+        Dim pairs As KeyValuePair(Of String, Object)()
         Dim name As String
-        t = values.ToArray()
-        For Each kvp In t
+        pairs = values.ToArray()
+        For Each kvp In pairs
             ' IndexOf > 0 skips keys that start with a space, even when they contain more spaces.
             If kvp.Key.IndexOf(" "c) > 0 Then
                 name = kvp.Key.Replace(" ", "")

@@ -20,12 +20,12 @@ Public Class YahooFinanceKeyStatistics
             Return
         End If
 
-        For Index As Int32 = 0 To ColumnSynonyms.GetLength(0) - 1
+        For index As Int32 = 0 To ColumnSynonyms.GetLength(0) - 1
             ' Keys are the alternative names and values the canonical ones. An alternative
             ' listed twice keeps its later row, and an entry already in the caller's
             ' dictionary is overwritten.
-            synonyms(ColumnSynonyms(Index, 1)) = ColumnSynonyms(Index, 0)
-        Next Index
+            synonyms(ColumnSynonyms(index, 1)) = ColumnSynonyms(index, 0)
+        Next index
     End Sub
 
     Public Function GetDataKey(keys As IList(Of String)) As String Implements IDataProvider.GetDataKey
@@ -67,9 +67,9 @@ Public Class YahooFinanceKeyStatistics
 
             ' Any result other than 1 is passed back and ends the HTML path before the special
             ' values are parsed.
-            Dim Result As Int32 = ProviderHelper.CheckFileValues(fileName, values)
-            If Result <> 1 Then
-                Return Result
+            Dim result As Int32 = ProviderHelper.CheckFileValues(fileName, values)
+            If result <> 1 Then
+                Return result
             End If
 
             HtmlHelper.ParseYahooFinanceSpecialValues(htmlText, values)
@@ -88,15 +88,15 @@ Public Class YahooFinanceKeyStatistics
             ' source keys stay in the dictionary next to the new names.
             If values.Count > 1 Then
                 ' Set the column names.
-                For Each Entry As KeyValuePair(Of String, String) In OutputNames
-                    If Not values.TryGetValue(Entry.Key, newValue) Then
+                For Each entry As KeyValuePair(Of String, String) In OutputNames
+                    If Not values.TryGetValue(entry.Key, newValue) Then
                         ' A missing source field still gets its output column, set to 0, so
                         ' callers always see every name in OutputNames. The > 0 checks in
                         ' AddKnownValues leave such placeholders untouched.
                         newValue = 0
                     End If
-                    values(Entry.Value) = newValue
-                Next Entry
+                    values(entry.Value) = newValue
+                Next entry
             End If
             values("Symbol") = keys(0)
         End If
@@ -121,8 +121,8 @@ Public Class YahooFinanceKeyStatistics
 
         ' Calculate derived 52-week range and moving average values.
         Dim lastValue As Object = Nothing
-        Dim lo52v As Object = Nothing
-        Dim hi52v As Object = Nothing
+        Dim yearLow As Object = Nothing
+        Dim yearHigh As Object = Nothing
 
         values.TryGetValue("Last", lastValue)
 
@@ -130,22 +130,22 @@ Public Class YahooFinanceKeyStatistics
         ' number. The > 0 test keeps the percentage from dividing by zero. Example: Last 120
         ' and a low of 100 give a change of 20 and a percentage of 0.2, a fraction rather than
         ' 20.
-        If values.TryGetValue("52-Week Low", lo52v) AndAlso lo52v IsNot Nothing AndAlso CDbl(lo52v) > 0 AndAlso lastValue IsNot Nothing Then
-            values("Change from 52-Week Low") = CDbl(lastValue) - CDbl(lo52v)
-            values("% Change from 52-Week Low") = (CDbl(lastValue) - CDbl(lo52v)) / CDbl(lo52v)
+        If values.TryGetValue("52-Week Low", yearLow) AndAlso yearLow IsNot Nothing AndAlso CDbl(yearLow) > 0 AndAlso lastValue IsNot Nothing Then
+            values("Change from 52-Week Low") = CDbl(lastValue) - CDbl(yearLow)
+            values("% Change from 52-Week Low") = (CDbl(lastValue) - CDbl(yearLow)) / CDbl(yearLow)
         End If
 
-        If values.TryGetValue("52-Week High", hi52v) AndAlso hi52v IsNot Nothing AndAlso CDbl(hi52v) > 0 AndAlso lastValue IsNot Nothing AndAlso values.TryGetValue("Last", lastValue) Then
-            values("Change from 52-Week High") = CDbl(lastValue) - CDbl(hi52v)
+        If values.TryGetValue("52-Week High", yearHigh) AndAlso yearHigh IsNot Nothing AndAlso CDbl(yearHigh) > 0 AndAlso lastValue IsNot Nothing AndAlso values.TryGetValue("Last", lastValue) Then
+            values("Change from 52-Week High") = CDbl(lastValue) - CDbl(yearHigh)
             ' Example: Last 90 and a high of 120 give -30 and -0.25.
-            values("% Change from 52-Week High") = (CDbl(lastValue) - CDbl(hi52v)) / CDbl(hi52v)
+            values("% Change from 52-Week High") = (CDbl(lastValue) - CDbl(yearHigh)) / CDbl(yearHigh)
         End If
 
         ' Both lookups above always run, because TryGetValue is the first operand of each
         ' AndAlso. So the range is written whenever both values exist, even when they are
         ' zero. Example: 100 and 120 give "100.00 - 120.00".
-        If lo52v IsNot Nothing AndAlso hi52v IsNot Nothing Then
-            values("52-Week Range") = String.Format(CultureInfo.InvariantCulture, "{0} - {1}", CDbl(lo52v).ToString("F", CultureInfo.InvariantCulture), CDbl(hi52v).ToString("F", CultureInfo.InvariantCulture))
+        If yearLow IsNot Nothing AndAlso yearHigh IsNot Nothing Then
+            values("52-Week Range") = String.Format(CultureInfo.InvariantCulture, "{0} - {1}", CDbl(yearLow).ToString("F", CultureInfo.InvariantCulture), CDbl(yearHigh).ToString("F", CultureInfo.InvariantCulture))
         End If
 
         ' Reused for both averages; each TryGetValue resets it.
