@@ -19,9 +19,9 @@ Namespace Galtario.Rtd.Providers
             End If
 
             Dim text As String = GetFileText(fileName)
-            Dim rc As Integer = getData(keys, values, text)
+            Dim result As Integer = getData(keys, values, text)
 
-            If rc = 0 Then
+            If result = 0 Then
                 ' A good parse clears the mark, so a later failure on the same file deletes it
                 ' again.
                 DeletedDataFiles.Remove(fileName)
@@ -34,12 +34,12 @@ Namespace Galtario.Rtd.Providers
                 Catch ex As Exception
                 End Try
                 Return -10
-            ElseIf rc = -10 Then
+            ElseIf result = -10 Then
                 values("rtd_StaticValues") = 1
                 Return 0
             End If
 
-            Return rc
+            Return result
         End Function
 
         ''' <summary>
@@ -108,7 +108,7 @@ Namespace Galtario.Rtd.Providers
                 value = Nothing
                 If values.TryGetValue(name, value) AndAlso value IsNot Nothing Then
                     If TypeOf value Is String Then
-                        If TryParseNumber(CStr(value), v) = True Then
+                        If TryParseNumber(value, v) Then
                             ' A name with a space gets only the "name $" key. A name without one
                             ' gets both "name$" and "name $".
                             If name.IndexOf(" "c) < 0 Then
@@ -129,32 +129,32 @@ Namespace Galtario.Rtd.Providers
         Friend Shared Sub AddNumberValues(values As IDictionary(Of String, Object))
             ' Works on a snapshot because adding keys while enumerating the dictionary itself
             ' would throw.
-            Dim arr As KeyValuePair(Of String, Object)() = values.ToArray()
+            Dim pairs As KeyValuePair(Of String, Object)() = values.ToArray()
             Dim v As Double
 
-            For Each p As KeyValuePair(Of String, Object) In arr
-                If TypeOf p.Value Is String Then
-                    If TryParseNumber(CStr(p.Value), v) Then
-                        values(p.Key & "$") = v
-                        values(p.Key & " $") = v
+            For Each pair As KeyValuePair(Of String, Object) In pairs
+                If TypeOf pair.Value Is String Then
+                    If TryParseNumber(CStr(pair.Value), v) Then
+                        values(pair.Key & "$") = v
+                        values(pair.Key & " $") = v
                     End If
-                ElseIf TypeOf p.Value Is Double OrElse TypeOf p.Value Is Integer Then
-                    values(p.Key & "$") = p.Value
-                    values(p.Key & " $") = p.Value
+                ElseIf TypeOf pair.Value Is Double OrElse TypeOf pair.Value Is Integer Then
+                    values(pair.Key & "$") = pair.Value
+                    values(pair.Key & " $") = pair.Value
                 End If
             Next
         End Sub
 
         Friend Shared Sub AddNameWithoutSpaces(values As IDictionary(Of String, Object))
-            Dim arr As KeyValuePair(Of String, Object)() = values.ToArray()
+            Dim pairs As KeyValuePair(Of String, Object)() = values.ToArray()
 
-            For Each p As KeyValuePair(Of String, Object) In arr
+            For Each pair As KeyValuePair(Of String, Object) In pairs
                 ' IndexOf > 0 skips keys that begin with a space, even if they contain more
                 ' spaces. An existing key of the squeezed name is never overwritten.
-                If p.Key.IndexOf(" "c) > 0 Then
-                    Dim k As String = p.Key.Replace(" ", "")
-                    If Not values.ContainsKey(k) Then
-                        values(k) = p.Value
+                If pair.Key.IndexOf(" "c) > 0 Then
+                    Dim name As String = pair.Key.Replace(" ", "")
+                    If Not values.ContainsKey(name) Then
+                        values(name) = pair.Value
                     End If
                 End If
             Next
@@ -170,7 +170,7 @@ Namespace Galtario.Rtd.Providers
             If String.IsNullOrEmpty(value) Then Return value
 
             Dim v As Double
-            If TryParseNumber(value, v) = True Then
+            If TryParseNumber(value, v) Then
                 Return v
             End If
 
@@ -182,29 +182,29 @@ Namespace Galtario.Rtd.Providers
         ''' gives 1500000, "12.5%" gives 0.125 and "2bn" fails.
         ''' </summary>
         Friend Shared Function TryParseNumber(value As String, ByRef v As Double) As Boolean
-            Dim m As Double = 1
+            Dim multiplier As Double = 1
 
             If value.EndsWith("B", StringComparison.Ordinal) Then
-                m = 1000000000
+                multiplier = 1000000000
                 value = value.Remove(value.Length - 1)
             ElseIf value.EndsWith("M", StringComparison.Ordinal) Then
-                m = 1000000
+                multiplier = 1000000
                 value = value.Remove(value.Length - 1)
             ElseIf value.EndsWith("K", StringComparison.Ordinal) Then
-                m = 1000
+                multiplier = 1000
                 value = value.Remove(value.Length - 1)
             ElseIf value.EndsWith("T", StringComparison.Ordinal) Then
-                m = 1000000000000
+                multiplier = 1000000000000
                 value = value.Remove(value.Length - 1)
             ElseIf value.EndsWith("%", StringComparison.Ordinal) Then
-                m = 0.01
+                multiplier = 0.01
                 value = value.Remove(value.Length - 1)
             End If
 
             ' NumberStyles.Number allows thousands separators but not exponents, so "1,234K" gives
             ' 1234000.
             If Double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, v) Then
-                v *= m
+                v *= multiplier
                 Return True
             Else
                 Return False
@@ -218,9 +218,9 @@ Namespace Galtario.Rtd.Providers
             ' unchanged.
             If String.IsNullOrEmpty(value) OrElse String.Equals(value, "N/A", StringComparison.Ordinal) OrElse String.Equals(value, "NaN", StringComparison.Ordinal) OrElse String.Equals(value, "-", StringComparison.Ordinal) Then
                 Return Nothing
-            ElseIf Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) = True Then
+            ElseIf Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) Then
                 Return v
-            ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) = True Then
+            ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v) Then
                 Return v / 100
             End If
 
@@ -232,7 +232,7 @@ Namespace Galtario.Rtd.Providers
 
             If String.IsNullOrEmpty(value) OrElse String.Equals(value, "N/A", StringComparison.Ordinal) OrElse String.Equals(value, "NaN", StringComparison.Ordinal) OrElse String.Equals(value, "-", StringComparison.Ordinal) Then
                 Return Nothing
-            ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Number, CultureInfo.InvariantCulture, v) = True Then
+            ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Number, CultureInfo.InvariantCulture, v) Then
                 Return v / 100
             End If
 
@@ -240,15 +240,15 @@ Namespace Galtario.Rtd.Providers
         End Function
 
         Friend Shared Function GetInteger(value As String) As Object
-            Dim vi As Integer = 0
-            Dim vl As Long = 0
+            Dim intValue As Integer = 0
+            Dim longValue As Long = 0
 
             If String.IsNullOrEmpty(value) OrElse String.Equals(value, "N/A", StringComparison.Ordinal) OrElse String.Equals(value, "NaN", StringComparison.Ordinal) OrElse String.Equals(value, "-", StringComparison.Ordinal) Then
                 Return Nothing
-            ElseIf Integer.TryParse(value, NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, vi) = True Then
-                Return vi
-            ElseIf Long.TryParse(value, NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, vl) = True Then
-                Return vl
+            ElseIf Integer.TryParse(value, NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, intValue) Then
+                Return intValue
+            ElseIf Long.TryParse(value, NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, longValue) Then
+                Return longValue
             End If
 
             Return value
@@ -391,7 +391,7 @@ Namespace Galtario.Rtd.Providers
                 Return True
             Else
                 Dim v As Double
-                If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, v) = True AndAlso v > -657435.0 AndAlso v < 2958466.0 Then
+                If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, v) AndAlso v > -657435.0 AndAlso v < 2958466.0 Then
                     ' Any other number within the range that FromOADate accepts is read as an OLE
                     ' Automation serial.
                     dt = Date.FromOADate(v)

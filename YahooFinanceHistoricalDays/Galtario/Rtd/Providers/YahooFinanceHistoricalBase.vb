@@ -18,7 +18,7 @@ Public MustInherit Class YahooFinanceHistoricalBase
     IsIntraday = False
   End Sub
 
-#Region "Milestone specific members"
+#Region "Members of the derived providers"
 
   ' Just to know whether this requires intraday
   Protected Friend Property IsIntraday As Boolean
@@ -29,19 +29,19 @@ Public MustInherit Class YahooFinanceHistoricalBase
 
 #End Region
 
-#Region "Interface IDataProvider2 Implemetation"
+#Region "Interface IDataProvider2 Implementation"
 
   ''' <summary>
   ''' Initializes the data provider
   ''' </summary>
-  Public Sub Initialize(ByVal settings As System.Collections.Generic.IDictionary(Of String, Object)) Implements RenlaLix.IDataProvider2.Initialize
+  Public Sub Initialize(ByVal settings As IDictionary(Of String, Object)) Implements RenlaLix.IDataProvider2.Initialize
 
     ' Nothing to do here
   End Sub
 
 #End Region
 
-#Region "Interface IDataProvider3 Implemetation"
+#Region "Interface IDataProvider3 Implementation"
 
   ''' <summary>
   ''' The first column is the key a value is stored under in the results, and the second is an
@@ -157,7 +157,7 @@ Public MustInherit Class YahooFinanceHistoricalBase
     Dim dt As DateTime = DateTime.MinValue
     ' A missing, empty or "0" second key leaves dt at MinValue, meaning the newest row. A key that
     ' does not parse as a date fails the request.
-    If keys.Count <> 1 AndAlso Not [String].IsNullOrEmpty(keys(1)) AndAlso keys(1) <> "0" AndAlso Not ProviderHelper.TryParseKeysDate(keys(1), dt) Then
+    If keys.Count <> 1 AndAlso Not String.IsNullOrEmpty(keys(1)) AndAlso keys(1) <> "0" AndAlso Not ProviderHelper.TryParseKeysDate(keys(1), dt) Then
 
       Return -1
     End If
@@ -172,12 +172,12 @@ Public MustInherit Class YahooFinanceHistoricalBase
   End Function
 
   Private Sub AddKnownValues(values As IDictionary(Of String, Object), list As IList(Of IDictionary(Of String, Object)), dt As DateTime)
-    Dim dIndex = -1
+    Dim index = -1
 
     ' No date was requested, so the newest row is used.
     If DateTime.Compare(dt, DateTime.MinValue) = 0 Then
-      dIndex = 0
-      dt = CDate(list(dIndex)("date"))
+      index = 0
+      dt = CDate(list(index)("date"))
     Else
       ' A time of day with no date part is matched against each bar's time only.
       Dim justDateAtStart As Boolean = DateTime.Compare(dt.Date, DateTime.MinValue) = 0 AndAlso IsIntraday
@@ -190,18 +190,18 @@ Public MustInherit Class YahooFinanceHistoricalBase
         For j = 0 To list.Count - 1
           If DateTime.Compare(CDate(list(j)("date")).Date, dt) <= 0 Then
             dateFound = DateTime.Compare(CDate(list(j)("date")).Date, dt) = 0
-            dIndex = j
+            index = j
             Exit For
           End If
         Next
       Else
         ' Intraday values
         If justDateAtStart Then
-          Dim tod As TimeSpan = dt.TimeOfDay
+          Dim timeOfDay As TimeSpan = dt.TimeOfDay
           For j = 0 To list.Count - 1
-            If CDate(list(j)("date")).TimeOfDay <= tod Then
-              dateFound = CDate(list(j)("date")).TimeOfDay = tod
-              dIndex = j
+            If CDate(list(j)("date")).TimeOfDay <= timeOfDay Then
+              dateFound = CDate(list(j)("date")).TimeOfDay = timeOfDay
+              index = j
               Exit For
             End If
           Next
@@ -209,7 +209,7 @@ Public MustInherit Class YahooFinanceHistoricalBase
           For j = 0 To list.Count - 1
             If DateTime.Compare(CDate(list(j)("date")), dt) <= 0 Then
               dateFound = DateTime.Compare(CDate(list(j)("date")), dt) = 0
-              dIndex = j
+              index = j
               Exit For
             End If
           Next
@@ -218,7 +218,7 @@ Public MustInherit Class YahooFinanceHistoricalBase
 
 
       ' Every row is later than the requested date.
-      If dIndex = -1 Then
+      If index = -1 Then
         values("rtd_StaticValues") = 1
         Return
       End If
@@ -227,15 +227,15 @@ Public MustInherit Class YahooFinanceHistoricalBase
       ' becomes PrevDate, with no prices.
       If Not dateFound Then
         values("Date") = dt
-        values("PrevDate") = CDate(list(dIndex)("date"))
+        values("PrevDate") = CDate(list(index)("date"))
         If IsIntraday Then
           values("Time") = dt.TimeOfDay
-          values("PrevTime") = CDate(list(dIndex)("date")).TimeOfDay
+          values("PrevTime") = CDate(list(index)("date")).TimeOfDay
         End If
 
 
         ' An intraday request newer than the latest bar returns without setting rtd_StaticValues.
-        If IsIntraday AndAlso dIndex = 0 Then
+        If IsIntraday AndAlso index = 0 Then
           Return
         End If
 
@@ -244,54 +244,54 @@ Public MustInherit Class YahooFinanceHistoricalBase
       End If
     End If
 
-    Dim dict As IDictionary(Of String, Object) = list(dIndex)
+    Dim row As IDictionary(Of String, Object) = list(index)
 
-    values("Date") = dict("date")
+    values("Date") = row("date")
 
     If IsIntraday Then
-      values("Time") = CDate(dict("date")).TimeOfDay
+      values("Time") = CDate(row("date")).TimeOfDay
     End If
 
-    values("Open") = dict("open")
-    values("High") = dict("high")
-    values("Low") = dict("low")
-    values("Close") = dict("close")
-    values("Volume") = dict("volume")
-    values("AdjClose") = dict("adjClose")
+    values("Open") = row("open")
+    values("High") = row("high")
+    values("Low") = row("low")
+    values("Close") = row("close")
+    values("Volume") = row("volume")
+    values("AdjClose") = row("adjClose")
 
     ' The next index holds the previous trading day, since the rows run newest first. The oldest
     ' row has no previous values or changes.
-    If dIndex <> list.Count - 1 Then
-      Dim dictP As IDictionary(Of String, Object) = list(dIndex + 1)
+    If index <> list.Count - 1 Then
+      Dim prevRow As IDictionary(Of String, Object) = list(index + 1)
 
-      values("PrevDate") = dictP("date")
+      values("PrevDate") = prevRow("date")
 
       If IsIntraday Then
-        values("PrevTime") = CDate(dictP("date")).TimeOfDay
+        values("PrevTime") = CDate(prevRow("date")).TimeOfDay
       End If
 
-      values("PrevOpen") = dictP("open")
-      values("PrevHigh") = dictP("high")
-      values("PrevLow") = dictP("low")
-      values("PrevClose") = dictP("close")
-      values("PrevVolume") = dictP("volume")
-      values("PrevAdjClose") = dictP("adjClose")
+      values("PrevOpen") = prevRow("open")
+      values("PrevHigh") = prevRow("high")
+      values("PrevLow") = prevRow("low")
+      values("PrevClose") = prevRow("close")
+      values("PrevVolume") = prevRow("volume")
+      values("PrevAdjClose") = prevRow("adjClose")
 
       ' A null close converts to 0. The zero check also prevents division by zero.
-      Dim PrevClose As Double = CType(dictP("close"), Double)
-      If PrevClose <> 0 Then
-        Dim LastPrice As Double = CType(dict("close"), Double)
-        values("Change") = LastPrice - PrevClose
+      Dim prevClose As Double = CType(prevRow("close"), Double)
+      If prevClose <> 0 Then
+        Dim close As Double = CType(row("close"), Double)
+        values("Change") = close - prevClose
         ' This is a fraction, not a percentage. For example, close 105 against a previous close of
         ' 100 gives Change 5 and ChangeInPercent 0.05.
-        values("ChangeInPercent") = LastPrice / PrevClose - 1.0
+        values("ChangeInPercent") = close / prevClose - 1.0
       End If
 
-      Dim PrevAdjClose As Double = CType(dictP("adjClose"), Double)
-      If PrevAdjClose <> 0 Then
-        Dim LastAdjPrice As Double = CType(dict("adjClose"), Double)
-        values("AdjChange") = LastAdjPrice - PrevAdjClose
-        values("AdjChangeInPercent") = LastAdjPrice / PrevAdjClose - 1.0
+      Dim prevAdjClose As Double = CType(prevRow("adjClose"), Double)
+      If prevAdjClose <> 0 Then
+        Dim adjClose As Double = CType(row("adjClose"), Double)
+        values("AdjChange") = adjClose - prevAdjClose
+        values("AdjChangeInPercent") = adjClose / prevAdjClose - 1.0
       End If
     End If
   End Sub
@@ -310,11 +310,11 @@ Public MustInherit Class YahooFinanceHistoricalBase
     ' Volumes are summed over the newest count rows. For example, count 3 with volumes 100, 200
     ' and 300 gives AverageVolume 200. The "Volume" and "Date" lookups work because the rows use a
     ' case-insensitive dictionary.
-    For Each dict As IDictionary(Of String, Object) In list
-      volume += CLng(dict("Volume"))
+    For Each row As IDictionary(Of String, Object) In list
+      volume += CLng(row("Volume"))
       numberOfDays += 1
       If numberOfDays = count Then Exit For
-    Next dict
+    Next row
     If numberOfDays = 0 Then Return -1
 
     ' Date is the oldest day included in the sum.
@@ -335,11 +335,11 @@ Public MustInherit Class YahooFinanceHistoricalBase
     Dim list As New List(Of IDictionary(Of String, Object))()
     ParseHistoricalPrices(text, list)
     Dim i As Integer = 0
-    For Each dict As IDictionary(Of String, Object) In list
+    For Each row As IDictionary(Of String, Object) In list
       i += 1
       ' Keys run "1", "2" and so on, and "1" is the newest trading date.
-      values(i.ToString("D", CultureInfo.InvariantCulture)) = dict("Date")
-    Next dict
+      values(i.ToString("D", CultureInfo.InvariantCulture)) = row("Date")
+    Next row
     If values.Count = 0 Then
       Return -1
     End If
@@ -351,20 +351,20 @@ Public MustInherit Class YahooFinanceHistoricalBase
   End Sub
 
   Friend Shared Sub ParseHistoricalPrices(json As Object, table As List(Of IDictionary(Of String, Object)))
-    Dim Timestamp As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "timestamp")
-    If Timestamp Is Nothing Then Return
+    Dim timestamps As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "timestamp")
+    If timestamps Is Nothing Then Return
 
-    Dim Open As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "open")
-    Dim High As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "high")
-    Dim Low As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "low")
-    Dim Close As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "close")
-    Dim Volume As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "volume")
+    Dim opens As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "open")
+    Dim highs As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "high")
+    Dim lows As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "low")
+    Dim closes As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "close")
+    Dim volumes As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "quote", 0, "volume")
     ' The adjusted column is read from the "adjclose" series. When that series is absent, it
     ' repeats the close values.
-    Dim AdjClose As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "adjclose", 0, "adjclose")
-    If AdjClose Is Nothing Then AdjClose = Close
+    Dim adjCloses As IList(Of Object) = JsonHelper.GetJsonList(json, "chart", "result", 0, "indicators", "adjclose", 0, "adjclose")
+    If adjCloses Is Nothing Then adjCloses = closes
 
-    If Open IsNot Nothing Then
+    If opens IsNot Nothing Then
       ' Timestamps count seconds from the Unix epoch. Adding the service's gmtoffset gives
       ' exchange-local times.
       Dim dt As DateTime = #1/1/1970#
@@ -375,30 +375,30 @@ Public MustInherit Class YahooFinanceHistoricalBase
 
       ' Iterating backwards builds the table newest first, which the lookups above depend on.
       ' Every series is indexed by timestamp position.
-      For i = Timestamp.Count - 1 To 0 Step -1
-        Dim current As DateTime = dt.AddSeconds(CInt(Timestamp(i)))
+      For i = timestamps.Count - 1 To 0 Step -1
+        Dim current As DateTime = dt.AddSeconds(CInt(timestamps(i)))
         ' A bar is skipped only when open, high, low and close are all zero or null.
-        If (0).Equals(Open(i)) OrElse Open(i) Is Nothing Then
-          If (0).Equals(High(i)) OrElse High(i) Is Nothing Then
-            If (0).Equals(Low(i)) OrElse Low(i) Is Nothing Then
-              If (0).Equals(Close(i)) OrElse Close(i) Is Nothing Then
+        If (0).Equals(opens(i)) OrElse opens(i) Is Nothing Then
+          If (0).Equals(highs(i)) OrElse highs(i) Is Nothing Then
+            If (0).Equals(lows(i)) OrElse lows(i) Is Nothing Then
+              If (0).Equals(closes(i)) OrElse closes(i) Is Nothing Then
                 Continue For
               End If
             End If
           End If
         End If
 
-        Dim dict As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
-        dict.Add("date", current)
-        dict.Add("open", Open(i))
-        dict.Add("high", High(i))
-        dict.Add("low", Low(i))
-        dict.Add("close", Close(i))
-        dict.Add("volume", Volume(i))
-        dict.Add("adjClose", AdjClose(i))
+        row.Add("date", current)
+        row.Add("open", opens(i))
+        row.Add("high", highs(i))
+        row.Add("low", lows(i))
+        row.Add("close", closes(i))
+        row.Add("volume", volumes(i))
+        row.Add("adjClose", adjCloses(i))
 
-        table.Add(dict)
+        table.Add(row)
       Next i
     End If
   End Sub
