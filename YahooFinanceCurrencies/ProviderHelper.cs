@@ -137,7 +137,6 @@ internal class ProviderHelper
         for (int i = 0; i < pairs.Length; i++)
         {
             var kvp = pairs[i];
-
             double d = default(double);
             if (kvp.Value is string)
             {
@@ -163,7 +162,6 @@ internal class ProviderHelper
         for (int i = 0; i < pairs.Length; i++)
         {
             var kvp = pairs[i];
-
             // A space at position 0 is ignored. Existing keys are never overwritten.
             if (kvp.Key.IndexOf(' ') > 0)
             {

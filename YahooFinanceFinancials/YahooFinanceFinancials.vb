@@ -384,7 +384,6 @@ Public Class YahooFinanceFinancials
         ' "12.5%" becomes 0.125.
         If s.EndsWith("%", StringComparison.Ordinal) AndAlso Double.TryParse(s.Substring(0, s.Length - 1), NumberStyles.Number, CultureInfo.InvariantCulture, number) Then
             Return number / 100
-
         End If
 
         ' "N/A" gives Nothing and "-" gives 0. Any other unparsed text is returned as is.

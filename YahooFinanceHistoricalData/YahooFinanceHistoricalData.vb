@@ -226,7 +226,6 @@ Public Class YahooFinanceHistoricalData
         Return result
     End Function
 
-
     Private Shared Sub AddKnownValues(ByVal values As IDictionary(Of String, Object), ByVal prevValues As Dictionary(Of String, Object))
         ' With no previous row, neither Prev columns nor changes are set.
         If prevValues.Count = 0 Then Exit Sub

@@ -483,7 +483,6 @@ namespace RenlaLix
                             }
                         }
                         table.Add(new Dictionary<String, Object>(StringComparer.OrdinalIgnoreCase) { { "date", stamp }, { "open", opens[n] }, { "high", highs[n] }, { "low", lows[n] }, { "close", closes[n] }, { "volume", volumes[n] }, { "adjClose", adjcloses[n] } });
-
                     }
                 }
             }

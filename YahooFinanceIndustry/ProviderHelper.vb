@@ -104,7 +104,6 @@ Friend Class ProviderHelper
             If s IsNot Nothing Then
                 Dim d As Double
                 If TryParseNumber(s, d) Then
-
                     values(kvp.Key & "$") = d
                     values(kvp.Key & " $") = d
                 End If

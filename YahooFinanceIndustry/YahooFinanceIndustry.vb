@@ -100,7 +100,6 @@ Public Class YahooFinanceIndustry : Implements IDataProvider3
 
 #Region "GetSynonyms"
     Public Sub GetSynonyms(synonyms As IDictionary(Of String, String)) Implements IDataProvider3.GetSynonyms
-
     End Sub
 #End Region
 

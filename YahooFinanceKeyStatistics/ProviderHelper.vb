@@ -52,7 +52,6 @@ Friend Class ProviderHelper
             Catch ex As UnauthorizedAccessException
             Catch ex As SecurityException
             Catch ex As IOException
-
                 Thread.Sleep(100)
             End Try
         Next

@@ -356,7 +356,6 @@ namespace RenlaLix
                 // Start new cell
                 string tag = s.Substring(tagStart, 3);
                 if (string.CompareOrdinal(tag, "<td") == 0)
-
                     values.Add(string.Empty);
 
                 // End of row

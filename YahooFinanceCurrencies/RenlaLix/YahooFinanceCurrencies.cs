@@ -197,7 +197,6 @@ namespace RenlaLix
                 xmlReader.Close();
             }
 
-
             // An empty result means the symbol was not in the file. A pair that was never queried
             // waits for a new file. The first miss after querying is recorded and retried. A
             // second miss in a row removes the pair and marks its values static.
