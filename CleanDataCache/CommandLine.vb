@@ -193,8 +193,7 @@ Public Class CommandLine
                 ' undefined number, finds no member and gives Nothing.
                 Dim info As MemberInfo() = modeProp.PropertyType.GetMember(modeProp.GetValue(Me, New Object(-1) {}).ToString())
                 If info IsNot Nothing AndAlso info.Length > 0 Then
-                    Dim parameterAttribute As ParameterCountAttribute = TryCast(System.Attribute.GetCustomAttribute(info(0), GetType(ParameterCountAttribute)), ParameterCountAttribute)
-                    Return parameterAttribute
+                    Return TryCast(System.Attribute.GetCustomAttribute(info(0), GetType(ParameterCountAttribute)), ParameterCountAttribute)
                 End If
             Catch ex As ArgumentException
                 ' Swallow exceptions from trying to get our enum values.
@@ -210,8 +209,7 @@ Public Class CommandLine
         If mode IsNot Nothing Then
             Dim info As MemberInfo() = mode.GetType().GetMember(mode.ToString())
             If info IsNot Nothing AndAlso info.Length > 0 Then
-                Dim parameterAttribute As ParameterCountAttribute = TryCast(System.Attribute.GetCustomAttribute(info(0), GetType(ParameterCountAttribute)), ParameterCountAttribute)
-                Return parameterAttribute
+                Return TryCast(System.Attribute.GetCustomAttribute(info(0), GetType(ParameterCountAttribute)), ParameterCountAttribute)
             End If
         End If
 
@@ -479,20 +477,20 @@ Public Class CommandLine
             cultureInfo = New CultureInfo("en-US")
         End If
 
-        Dim fileInfo As New List(Of String)()
+        Dim postFixes As New List(Of String)()
         ' Look for the two letter language first, then fall back to English
         If cultureInfo.TwoLetterISOLanguageName <> "en" Then
-            fileInfo.AddRange(New String() {"-" & cultureInfo.TwoLetterISOLanguageName, "_" & cultureInfo.TwoLetterISOLanguageName})
+            postFixes.AddRange(New String() {"-" & cultureInfo.TwoLetterISOLanguageName, "_" & cultureInfo.TwoLetterISOLanguageName})
         End If
         ' Search order for culture de-DE: name-de, name_de, name-en, name_en, then the plain name,
         ' first under path\help and then under path itself. For English the language entries are
         ' not added twice.
-        fileInfo.AddRange(New String() {"-en", "_en", ""})
+        postFixes.AddRange(New String() {"-en", "_en", ""})
 
-        For Each bdir As String In New String() {path & "\help", path}
-            For Each postFix As String In fileInfo
-                If File.Exists(bdir & "\" & baseFileName & postFix & ".chm") Then
-                    Return bdir & "\" & baseFileName & postFix & ".chm"
+        For Each folder As String In New String() {path & "\help", path}
+            For Each postFix As String In postFixes
+                If File.Exists(folder & "\" & baseFileName & postFix & ".chm") Then
+                    Return folder & "\" & baseFileName & postFix & ".chm"
                 End If
             Next
         Next
