@@ -11,8 +11,8 @@ Friend NotInheritable Class AdminHelper
     ''' </summary>
     Friend Shared Function IsRunAsAdmin() As Boolean
         ' Under UAC a non-elevated process reports False here even for a member of Administrators.
-        Dim wp As WindowsPrincipal = New WindowsPrincipal(WindowsIdentity.GetCurrent())
-        Return wp.IsInRole(WindowsBuiltInRole.Administrator)
+        Dim principal As WindowsPrincipal = New WindowsPrincipal(WindowsIdentity.GetCurrent())
+        Return principal.IsInRole(WindowsBuiltInRole.Administrator)
     End Function
 
     ''' <summary>

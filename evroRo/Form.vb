@@ -6,33 +6,33 @@ Public NotInheritable Class FormService
    End Sub
 
    Public Shared Sub SetDataGridViewAlignment(table As DataGridView)
-      Dim val As Object
-      Dim rowcount As Integer
-      Dim cnt As Integer
-      Dim k As String
-      Dim datapeek As Integer
+      Dim value As Object
+      Dim decimalRows As Integer
+      Dim decimals As Integer
+      Dim text As String
+      Dim sampleRows As Integer
 
       If (table Is Nothing) Then Return
 
       ' Type detection samples at most 3 rows and decimal counting at most 10, which keeps
       ' large grids cheap.
-      datapeek = If((table.Rows.Count > 3), 3, table.Rows.Count)
-      rowcount = If((table.Rows.Count > 10), 10, table.Rows.Count)
+      sampleRows = If((table.Rows.Count > 3), 3, table.Rows.Count)
+      decimalRows = If((table.Rows.Count > 10), 10, table.Rows.Count)
 
-      If (datapeek = 0) Then Return
+      If (sampleRows = 0) Then Return
 
       For Each col As DataGridViewColumn In table.Columns
          If (TypeOf col Is DataGridViewTextBoxColumn) Then
-            val = Nothing
-            For row As Integer = 0 To datapeek - 1
-               val = table.Rows(row).Cells(col.Name).Value
+            value = Nothing
+            For row As Integer = 0 To sampleRows - 1
+               value = table.Rows(row).Cells(col.Name).Value
                ' Stops at the first value that is neither Nothing nor DBNull.
-               If (val IsNot Nothing AndAlso Not TypeOf val Is DBNull) Then Exit For
+               If (value IsNot Nothing AndAlso Not TypeOf value Is DBNull) Then Exit For
             Next
-            If (val Is Nothing) Then Continue For
+            If (value Is Nothing) Then Continue For
             ' Strings, chars, dates and booleans keep the default alignment. Doubles and every
             ' other type are right-aligned.
-            Select Case val.GetType().ToString()
+            Select Case value.GetType().ToString()
                Case "System.String", "System.Char"
 
                Case "System.DateTime"
@@ -41,24 +41,24 @@ Public NotInheritable Class FormService
 
                Case "System.Double"
                   col.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-                  cnt = 0
-                  For row As Integer = 0 To rowcount - 1
-                     val = table.Rows(row).Cells(col.Name).Value
-                     If (val IsNot Nothing) Then
-                        k = Convert.ToString(val, Globalization.CultureInfo.InvariantCulture)
-                        If k.IndexOf("."c) > 0 Then
+                  decimals = 0
+                  For row As Integer = 0 To decimalRows - 1
+                     value = table.Rows(row).Cells(col.Name).Value
+                     If (value IsNot Nothing) Then
+                        text = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
+                        If text.IndexOf("."c) > 0 Then
                            ' Counts the digits after the first '.' of the text. For example,
                            ' "12.345" has length 6 and the dot at index 2, giving 6-2-1 = 3. A
                            ' leading '.' at index 0 is not counted.
-                           If cnt < k.Length() - k.IndexOf("."c) - 1 Then
-                              cnt = k.Length() - k.IndexOf("."c) - 1
+                           If decimals < text.Length() - text.IndexOf("."c) - 1 Then
+                              decimals = text.Length() - text.IndexOf("."c) - 1
                            End If
                         End If
                      End If
                   Next
                   ' Only a maximum of exactly 2 decimals gets "f2". Values 1.5 and 2.25 give
-                  ' cnt 2, so 1.5 shows as "1.50".
-                  If (cnt = 2) Then col.DefaultCellStyle.Format = "f2"
+                  ' decimals 2, so 1.5 shows as "1.50".
+                  If (decimals = 2) Then col.DefaultCellStyle.Format = "f2"
 
                Case Else
                   col.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
@@ -231,12 +231,12 @@ Public NotInheritable Class FormService
 
       If renderWithVisualStyles Then
          e.PaintBackground(e.ClipBounds, True)
-         Dim pnt = New Point(e.CellBounds.X + 5, e.CellBounds.Y + 4)
+         Dim location = New Point(e.CellBounds.X + 5, e.CellBounds.Y + 4)
 
          If checked Then
-            CheckBoxRenderer.DrawCheckBox(e.Graphics, pnt, CheckBoxState.CheckedDisabled)
+            CheckBoxRenderer.DrawCheckBox(e.Graphics, location, CheckBoxState.CheckedDisabled)
          Else
-            CheckBoxRenderer.DrawCheckBox(e.Graphics, pnt, CheckBoxState.UncheckedDisabled)
+            CheckBoxRenderer.DrawCheckBox(e.Graphics, location, CheckBoxState.UncheckedDisabled)
          End If
 
          e.Handled = True
@@ -335,7 +335,7 @@ Public Class FormSettings
       End Try
    End Sub
 
-   Private Shared Sub SetFormSizeAndLocation(ByVal f As Form, ByVal location As Point, ByVal size As Size)
+   Private Shared Sub SetFormSizeAndLocation(ByVal form As Form, ByVal location As Point, ByVal size As Size)
       ' The registered default "0, 0" means nothing was saved, so the form keeps its designer
       ' size and location.
       If size.Width = 0 OrElse size.Height = 0 Then Return
@@ -343,15 +343,15 @@ Public Class FormSettings
       ' The size is clamped to the working area of the screen holding, or nearest to, the saved
       ' location, and the location is moved so that the form lies within that area.
       Dim currentScreen = Screen.FromPoint(location)
-      Dim rect As Rectangle = currentScreen.WorkingArea
+      Dim workArea As Rectangle = currentScreen.WorkingArea
 
-      size.Width = Math.Min(size.Width, rect.Width)
-      size.Height = Math.Min(size.Height, rect.Height)
-      location.X = Math.Max(rect.Left, Math.Min(location.X, rect.Right - size.Width))
-      location.Y = Math.Max(rect.Top, Math.Min(location.Y, rect.Bottom - size.Height))
+      size.Width = Math.Min(size.Width, workArea.Width)
+      size.Height = Math.Min(size.Height, workArea.Height)
+      location.X = Math.Max(workArea.Left, Math.Min(location.X, workArea.Right - size.Width))
+      location.Y = Math.Max(workArea.Top, Math.Min(location.Y, workArea.Bottom - size.Height))
 
-      f.Location = location
-      f.Size = size
+      form.Location = location
+      form.Size = size
    End Sub
 
    Public Shared Sub LoadFormState(ByVal form As Form)

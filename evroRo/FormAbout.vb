@@ -7,7 +7,6 @@ Friend Class FormAbout
 
         Dim version As Version = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version
         LabelCopyrightAbout.Text = LabelCopyrightAbout.Text.Replace("X.X.X.X", String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}.{1}", version.Major, version.Minor))
-        version = Nothing
 
         Select Case (LocalizationManager.CultureInfo.TwoLetterISOLanguageName)
             Case "ru"

@@ -69,8 +69,8 @@ Public Class FormManager
                     Else
                         dirPath = Path.GetFullPath(Path.GetDirectoryName(dirPath))
                     End If
-                    Dim f As String() = Directory.GetFiles(dirPath, searchPattern)
-                    For Each name As String In f
+                    Dim matches As String() = Directory.GetFiles(dirPath, searchPattern)
+                    For Each name As String In matches
                         ' The user's pattern may match any file, so only .config files are kept.
                         If name.EndsWith(".config", StringComparison.OrdinalIgnoreCase) Then
                             files.Add(name)
@@ -83,8 +83,8 @@ Public Class FormManager
                 ElseIf Directory.Exists(fileArg) Then
                     Dim dirPath As String = Path.GetFullPath(names(0))
 
-                    Dim f As String() = Directory.GetFiles(dirPath, "*.config")
-                    For Each name As String In f
+                    Dim matches As String() = Directory.GetFiles(dirPath, "*.config")
+                    For Each name As String In matches
                         files.Add(name)
                     Next
                 End If
@@ -109,7 +109,7 @@ Public Class FormManager
         Next
     End Sub
 
-    Private Sub FormConnectionManager_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+    Private Sub FormManager_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Me.ToolStrip1.Renderer = New CustomToolStripProfessionalRenderer()
         Me.ToolStripStatusLabel1.Text = Nothing
 
@@ -225,19 +225,19 @@ Public Class FormManager
             End If
         End If
 
-        Dim ci As CultureInfo
+        Dim culture As CultureInfo
         If String.IsNullOrEmpty(appCultureName) Then
-            ci = CultureInfo.CurrentCulture
+            culture = CultureInfo.CurrentCulture
         Else
             Try
                 ' An unknown culture name falls back to the current culture; the stored value is
                 ' left as it is.
-                ci = CultureInfo.GetCultureInfo(appCultureName)
+                culture = CultureInfo.GetCultureInfo(appCultureName)
             Catch ex As CultureNotFoundException
-                ci = CultureInfo.CurrentCulture
+                culture = CultureInfo.CurrentCulture
             End Try
         End If
-        Return ci
+        Return culture
     End Function
 
     Private Sub LoadLanguage()
@@ -280,14 +280,14 @@ Public Class FormManager
         LocalizationManager.Load("evroRo-", appCulture)
     End Sub
 
-    Private Sub FormConnectionManager_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub FormManager_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
         If Not ConfirmFileClose() Then
             e.Cancel = True
         End If
 
         If Me.TableConnections.DataSource IsNot Nothing Then
-            Dim cm As CurrencyManager = CType(Me.TableConnections.BindingContext(Me.TableConnections.DataSource), CurrencyManager)
-            cm.CancelCurrentEdit()
+            Dim currencyManager As CurrencyManager = CType(Me.TableConnections.BindingContext(Me.TableConnections.DataSource), CurrencyManager)
+            currencyManager.CancelCurrentEdit()
             FormSettings.SaveFormState(Me)
         End If
     End Sub
@@ -369,11 +369,11 @@ Public Class FormManager
 
     Private Sub SaveFiles()
         Try
-            Dim cm As CurrencyManager = CType(Me.TableConnections.BindingContext(Me.TableConnections.DataSource), CurrencyManager)
+            Dim currencyManager As CurrencyManager = CType(Me.TableConnections.BindingContext(Me.TableConnections.DataSource), CurrencyManager)
             ' This pushes the value of the cell being edited into its DataRow, so that row shows
             ' as Modified in the loop below. Mono's grid leaves its edit only by EndEdit.
             Me.TableConnections.EndEdit()
-            cm.EndCurrentEdit()
+            currencyManager.EndCurrentEdit()
         Catch ex As Exception
         End Try
 
@@ -484,7 +484,7 @@ Public Class FormManager
                                                                                                ConfigurationUserLevel.None)
 
             Dim appSettings As AppSettingsSection = config.AppSettings
-            For Each value As String In {"RefreshInterval",
+            For Each key As String In {"RefreshInterval",
                                          "NextRequestDelay",
                                          "DataStartTime",
                                          "DataEndTime",
@@ -493,21 +493,21 @@ Public Class FormManager
                                          "LoadOnSunday",
                                          "AuthProvider"
                                          }
-                Dim v As Object = row(value)
+                Dim cellValue As Object = row(key)
                 ' Null and DBNull are written as an empty string.
-                If v Is Nothing OrElse IsDBNull(v) Then
-                    v = ""
+                If cellValue Is Nothing OrElse IsDBNull(cellValue) Then
+                    cellValue = ""
                 End If
-                Dim s As String = v.ToString()
-                Dim item As KeyValueConfigurationElement = appSettings.Settings(value)
+                Dim settingValue As String = cellValue.ToString()
+                Dim item As KeyValueConfigurationElement = appSettings.Settings(key)
                 ' A blank value does not create a missing key, but an existing key is overwritten
                 ' with "". For example, a blank AuthProvider adds nothing to a file without the
                 ' key and empties it in a file that has one.
-                If item Is Nothing AndAlso Not String.IsNullOrEmpty(s) Then
-                    item = New KeyValueConfigurationElement(value, s)
+                If item Is Nothing AndAlso Not String.IsNullOrEmpty(settingValue) Then
+                    item = New KeyValueConfigurationElement(key, settingValue)
                     appSettings.Settings.Add(item)
                 ElseIf item IsNot Nothing Then
-                    item.Value = s
+                    item.Value = settingValue
                 End If
 
             Next
@@ -607,10 +607,10 @@ Public Class FormManager
                 ' Hour 24 cannot be parsed, so the default LoadEndTime "24:00:00 -05:00" is
                 ' checked as "00:00:00 -05:00". The cell keeps the text the user typed, and only
                 ' this check sees the substitute.
-                Dim sTime As String = e.FormattedValue.ToString().Replace("24:00:00", "00:00:00")
+                Dim timeText As String = e.FormattedValue.ToString().Replace("24:00:00", "00:00:00")
                 ' The "zzz" part requires a signed hh:mm offset, so "09:30:00" with no offset is
                 ' rejected.
-                If Date.TryParseExact(sTime, {"H:mm:ss zzz"}, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, convertedValue) Then
+                If Date.TryParseExact(timeText, {"H:mm:ss zzz"}, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, convertedValue) Then
                     ' ok
                 Else
                     MsgBox(LocalizationManager.GetString("Specify a time value with a timezone offset\r\nlike 09:30:00 -05:00, 09:00:00 +00:00, or 09:30:00 +03:00"), MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, Text)
@@ -657,13 +657,13 @@ Public Class FormManager
         End If
 
         ' Work around frozen column highlight issue in the Form.Load event
-        Dim t As New Timer()
-        t.Interval = 100
-        AddHandler t.Tick, Sub(sender1, e1)
-                               Windows.Forms.SendKeys.Send("{HOME}+{END}")
-                               t.Stop()
-                           End Sub
-        t.Start()
+        Dim timer As New Timer()
+        timer.Interval = 100
+        AddHandler timer.Tick, Sub(sender1, e1)
+                                   Windows.Forms.SendKeys.Send("{HOME}+{END}")
+                                   timer.Stop()
+                               End Sub
+        timer.Start()
 
         If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then
             Return
@@ -700,7 +700,7 @@ Public Class FormManager
         SaveFiles()
     End Sub
 
-    Private Sub ToolStripFileClose_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItemFileClose.Click
+    Private Sub MenuItemFileClose_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItemFileClose.Click
         If Not ConfirmFileClose() Then
             Return
         End If
@@ -787,16 +787,16 @@ Public Class FormManager
             Return
         End If
 
-        Dim d As DataObject = table.GetClipboardContent
-        If d IsNot Nothing Then
+        Dim content As DataObject = table.GetClipboardContent
+        If content IsNot Nothing Then
             Try
-                Clipboard.SetDataObject(d)
+                Clipboard.SetDataObject(content)
             Catch ex As Runtime.InteropServices.ExternalException
             End Try
         End If
     End Sub
 
-    Private Sub PasteFromClipboard(ByRef table As DataGridView)
+    Private Sub PasteFromClipboard(ByVal table As DataGridView)
         If table.SelectedCells.Count = 0 Then
             Return
         End If
@@ -810,32 +810,28 @@ Public Class FormManager
             MsgBox(LocalizationManager.GetString("Pasted data have more columns that required"), MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, Text)
             Return
         End If
-        Dim cm As CurrencyManager = CType(table.BindingContext(table.DataSource), CurrencyManager)
-        Dim dt As DataTable = DirectCast(table.DataSource, DataTable)
+        Dim currencyManager As CurrencyManager = CType(table.BindingContext(table.DataSource), CurrencyManager)
+        Dim dataTable As DataTable = DirectCast(table.DataSource, DataTable)
         ' BeginLoadData suspends constraint checks until EndLoadData, so key or null violations
         ' from the whole paste surface there as one DataException.
-        dt.BeginLoadData()
+        dataTable.BeginLoadData()
         For i As Integer = 0 To lines.Count - 1
             If cell.RowIndex + i = table.Rows.Count - 1 AndAlso lines.Count > 1 Then
-                cm.AddNew()
+                currencyManager.AddNew()
             End If
             For j As Integer = 0 To lines(i).Count - 1
-                Dim c As DataGridViewCell = table.Item(cell.ColumnIndex + j, cell.RowIndex + i)
-                c.Value = lines(i)(j)
+                table.Item(cell.ColumnIndex + j, cell.RowIndex + i).Value = lines(i)(j)
             Next
-            Dim rowCell As DataGridViewCell = table(ColumnName.Index, cell.RowIndex + i)
-            If IsDBNull(rowCell.Value) Then
-            End If
         Next
         Try
-            dt.EndLoadData()
+            dataTable.EndLoadData()
         Catch ex As DataException
             MsgBox(ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, Text)
         End Try
         ' A one-line paste is committed at once.
         If lines.Count = 1 Then
             Try
-                cm.EndCurrentEdit()
+                currencyManager.EndCurrentEdit()
             Catch ex As DataException
                 MsgBox(ex.Message, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, Text)
             End Try
@@ -874,12 +870,12 @@ Public Class FormManager
         Dim stringLines As String() = text.Split(New Char() {ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
         For i As Integer = 0 To stringLines.Length - 1
             result.Add(New List(Of String))
-            Dim el As String() = stringLines(i).Split(New Char() {ChrW(9)})
-            If columnCount < el.Length Then
-                columnCount = el.Length
+            Dim cells As String() = stringLines(i).Split(New Char() {ChrW(9)})
+            If columnCount < cells.Length Then
+                columnCount = cells.Length
             End If
-            For j As Integer = 0 To el.Length - 1
-                result(i).Add(el(j))
+            For j As Integer = 0 To cells.Length - 1
+                result(i).Add(cells(j))
             Next
         Next
         Return result
@@ -888,14 +884,14 @@ Public Class FormManager
     Friend Shared Function GetTextForClipboard(table As DataGridView) As String
         Const Separator As Char = ChrW(9) ' --- для разделения ячеек таблицы используется знак табуляции
         Dim result As New System.Text.StringBuilder
-        Dim lstColumns As New List(Of Integer)
+        Dim columns As New List(Of Integer)
         For Each col As DataGridViewColumn In table.Columns()
             ' --- для каждой колонки таб.данных определяем необходимость копирования их в буфер обмена
             Select Case col.[GetType].ToString()
                 ' Exact type names are compared, so subclasses of these column types are not
                 ' copied.
                 Case "System.Windows.Forms.DataGridViewCheckBoxColumn", "System.Windows.Forms.DataGridViewComboBoxColumn", "System.Windows.Forms.DataGridViewLinkColumn", "System.Windows.Forms.DataGridViewTextBoxColumn"
-                    lstColumns.Add(col.Index)
+                    columns.Add(col.Index)
             End Select
         Next
         For i As Integer = table.SelectedRows.Count - 1 To 0 Step -1
@@ -904,11 +900,11 @@ Public Class FormManager
             If row.IsNewRow Then
                 Continue For
             End If
-            For iColumn As Integer = 0 To lstColumns.Count - 2
-                result.Append(row.Cells(lstColumns(iColumn)).Value)
+            For column As Integer = 0 To columns.Count - 2
+                result.Append(row.Cells(columns(column)).Value)
                 result.Append(Separator)
             Next
-            result.Append(row.Cells(lstColumns(lstColumns.Count - 1)).Value)
+            result.Append(row.Cells(columns(columns.Count - 1)).Value)
             result.AppendLine()
         Next
         Return result.ToString()

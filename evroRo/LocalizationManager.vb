@@ -62,10 +62,10 @@ Public NotInheritable Class LocalizationManager
         Dim list As New List(Of CultureInfo)
         Dim langFiles As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-        Dim di As New DirectoryInfo(LocalizationManager.Path)
+        Dim folder As New DirectoryInfo(LocalizationManager.Path)
         ' Only the file names are collected here; the files are not opened.
-        For Each fi As FileInfo In di.GetFiles(prefix & "*.txt")
-            langFiles.Add(fi.Name)
+        For Each fileInfo As FileInfo In folder.GetFiles(prefix & "*.txt")
+            langFiles.Add(fileInfo.Name)
         Next
 
         For Each culture As CultureInfo In CultureInfo.GetCultures(CultureTypes.NeutralCultures)
@@ -128,7 +128,7 @@ Public NotInheritable Class LocalizationManager
         End If
 
         Dim split As Char() = New Char() {"="c}
-        Dim aOptions As String() = Nothing
+        Dim parts As String() = Nothing
 
         ' A read error stops loading without a message; entries read up to that point stay in
         ' dicLoaded.
@@ -137,14 +137,14 @@ Public NotInheritable Class LocalizationManager
                 Do While reader.Peek >= 0
                     ' Splitting into at most two parts keeps any further "=" in the value:
                     ' "Form1.btnOk.Text=A=B" gives key "Form1.btnOk.Text" and value "A=B".
-                    aOptions = reader.ReadLine.Split(split, 2)
+                    parts = reader.ReadLine.Split(split, 2)
                     ' Lines starting with ";" are comments and lines without "=" are ignored.
                     ' Spaces around "=" are not trimmed and become part of the key or value. A
                     ' later line with the same key replaces an earlier one.
-                    If aOptions.Length > 1 And Not aOptions(0).StartsWith(";", StringComparison.Ordinal) Then
+                    If parts.Length > 1 And Not parts(0).StartsWith(";", StringComparison.Ordinal) Then
                         ' Line breaks are stored in the file as the two characters \r\n and turned
                         ' back into a real line break here.
-                        dicLoaded.Item(aOptions(0)) = aOptions(1).Replace("\r\n", ControlChars.CrLf)
+                        dicLoaded.Item(parts(0)) = parts(1).Replace("\r\n", ControlChars.CrLf)
                     End If
                 Loop
             End Using
@@ -157,30 +157,30 @@ Public NotInheritable Class LocalizationManager
     ''' </summary>
     Public Shared Sub Save()
 
-        Dim al As New List(Of String)
-        For Each val As KeyValuePair(Of String, String) In dicLoaded
-            If Not String.IsNullOrEmpty(val.Value) Then
+        Dim lines As New List(Of String)
+        For Each entry As KeyValuePair(Of String, String) In dicLoaded
+            If Not String.IsNullOrEmpty(entry.Value) Then
                 ' CrLf is replaced before single Cr and Lf, otherwise one CrLf would become two
                 ' escaped breaks. Empty values are skipped, so a key with an empty translation is
                 ' not written.
-                al.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", val.Key, val.Value.Replace(ControlChars.CrLf, "\r\n").Replace(ControlChars.Cr, "\r\n").Replace(ControlChars.Lf, "\r\n")))
+                lines.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", entry.Key, entry.Value.Replace(ControlChars.CrLf, "\r\n").Replace(ControlChars.Cr, "\r\n").Replace(ControlChars.Lf, "\r\n")))
             End If
         Next
 
         'aggiunge tutte le chiavi che nel frattempo hanno aggiunto e che erano gia diventate di default
-        For Each val As KeyValuePair(Of String, String) In dicDefault
+        For Each entry As KeyValuePair(Of String, String) In dicDefault
             ' Keys that only have a captured or registered default are written too, so the output
             ' lists every known key even when the loaded file lacked it.
-            If Not dicLoaded.ContainsKey(val.Key) Then
-                If Not String.IsNullOrEmpty(val.Value) Then
-                    al.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", val.Key, val.Value.Replace(ControlChars.CrLf, "\r\n").Replace(ControlChars.Cr, "\r\n").Replace(ControlChars.Lf, "\r\n")))
+            If Not dicLoaded.ContainsKey(entry.Key) Then
+                If Not String.IsNullOrEmpty(entry.Value) Then
+                    lines.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", entry.Key, entry.Value.Replace(ControlChars.CrLf, "\r\n").Replace(ControlChars.Cr, "\r\n").Replace(ControlChars.Lf, "\r\n")))
                 End If
             End If
         Next
 
         ' Keys start with the form or ribbon name, so sorting groups the entries of each form
         ' together.
-        al.Sort()
+        lines.Sort()
 
         ' The output name carries neither the prefix nor the specific culture name, for example
         ' "it_new.txt", so it never overwrites the file Load read, and Load does not find it under
@@ -188,7 +188,7 @@ Public NotInheritable Class LocalizationManager
         Dim fullPath As String = LocalizationManager.Path & "\" & CultureInfo.TwoLetterISOLanguageName & "_new.txt"
 
         Try
-            File.WriteAllLines(fullPath, al, Encoding.UTF8)
+            File.WriteAllLines(fullPath, lines, Encoding.UTF8)
         Catch ex As IOException
             ' Registers the message only if its key is not yet known; the box below shows the
             ' exception text.
@@ -226,8 +226,8 @@ Public NotInheritable Class LocalizationManager
 
             Case "System.Windows.Forms.ListView"
 
-                Dim itm As ListView = control
-                For Each column As Object In itm.Columns
+                Dim listView As ListView = control
+                For Each column As Object In listView.Columns
                     ApplyForm(formName, column, func)
                 Next
                 ' Returning here skips the second Select, so only the columns are visited, not
@@ -243,8 +243,8 @@ Public NotInheritable Class LocalizationManager
 
             Case "System.Windows.Forms.DataGridView"
 
-                Dim itm As DataGridView = control
-                For Each column As Object In itm.Columns
+                Dim grid As DataGridView = control
+                For Each column As Object In grid.Columns
                     ApplyForm(formName, column, func)
                 Next
                 Return
