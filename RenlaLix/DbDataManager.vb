@@ -97,16 +97,16 @@ Class DbDataManager
 
         ' The resolved dbTable is cached on the RtdDbTable, so the lookup and column aliasing run
         ' once per table.
-        Dim dbTbl As dbTable = SourceTable.DatabaseTable
-        If dbTbl Is Nothing Then
-            dbTbl = Database.FindDatabaseTable(SourceTable.DatabaseTableName)
-            If dbTbl Is Nothing Then
+        Dim databaseTable As dbTable = SourceTable.DatabaseTable
+        If databaseTable Is Nothing Then
+            databaseTable = Database.FindDatabaseTable(SourceTable.DatabaseTableName)
+            If databaseTable Is Nothing Then
                 table.LastError = -110
                 table.LastMessage = "The table does not exist in a database"
                 Exit Sub
             End If
-            SourceTable.DatabaseTable = dbTbl
-            AddUserColumnNames(dbTbl)
+            SourceTable.DatabaseTable = databaseTable
+            AddUserColumnNames(databaseTable)
         End If
         Database.Connect.ExecuteCommand(Of RtdTable)(Nothing, False,
             AddressOf DoLoadCommand(Of RtdTable), table)

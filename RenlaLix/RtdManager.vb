@@ -72,14 +72,14 @@ Friend Class RtdManager
         If Tables.TryGetValue(key, table) Then
             Return table
         End If
-        Dim key2 As String = key & "." & CStr(Strings.GetValue(1))
-        If Tables.TryGetValue(key2, table) Then
+        Dim twoStringKey As String = key & "." & CStr(Strings.GetValue(1))
+        If Tables.TryGetValue(twoStringKey, table) Then
             Return table
         End If
 
         ' The first extension that returns a table wins, so the array order sets priority.
-        For Each proc In Extensions
-            table = proc.GetTable(Strings)
+        For Each extension In Extensions
+            table = extension.GetTable(Strings)
             If table IsNot Nothing Then
                 Exit For
             End If
@@ -94,7 +94,7 @@ Friend Class RtdManager
             If table.TableNameKeyCount = 1 Then
                 Tables(key) = table
             Else
-                Tables(key2) = table
+                Tables(twoStringKey) = table
             End If
         End If
         Return table
@@ -102,8 +102,8 @@ Friend Class RtdManager
 
     Friend Sub ServerStart(updateExcel As UpdateExcelDelegate)
         Me.UpdateExcel = updateExcel
-        For Each proc In Extensions
-            proc.ServerStart(updateExcel)
+        For Each extension In Extensions
+            extension.ServerStart(updateExcel)
         Next
     End Sub
     Private Sub IRtdManager_ServerStart(updateExcel As UpdateExcelDelegate) Implements IRtdManager.ServerStart
@@ -111,8 +111,8 @@ Friend Class RtdManager
     End Sub
 
     Friend Sub ServerTerminate()
-        For Each proc In Extensions
-            proc.ServerTerminate()
+        For Each extension In Extensions
+            extension.ServerTerminate()
         Next
         Tables.Clear()
     End Sub
@@ -261,10 +261,10 @@ Friend Class RtdManager
         ' are. Later calls do nothing.
         If Not Me.disposedValue Then
             If disposing Then
-                For Each proc In Extensions
-                    Dim disposableProc As IDisposable = TryCast(proc, IDisposable)
-                    If disposableProc IsNot Nothing Then
-                        disposableProc.Dispose()
+                For Each extension In Extensions
+                    Dim disposable As IDisposable = TryCast(extension, IDisposable)
+                    If disposable IsNot Nothing Then
+                        disposable.Dispose()
                     End If
                 Next
             End If

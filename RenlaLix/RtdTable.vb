@@ -240,12 +240,12 @@ Friend MustInherit Class RtdTable
     ''' Column names are case-insensitive. A column is created once per name and reused.
     ''' </summary>
     Friend Function GetColumn(ByVal columnName As String) As RtdColumn
-        Dim ret As RtdColumn = Nothing
-        If Not Columns.TryGetValue(columnName, ret) Then
-            ret = CreateColumn(columnName)
-            Columns.Add(columnName, ret)
+        Dim column As RtdColumn = Nothing
+        If Not Columns.TryGetValue(columnName, column) Then
+            column = CreateColumn(columnName)
+            Columns.Add(columnName, column)
         End If
-        Return ret
+        Return column
     End Function
 
     Public MustOverride Function GetTopicKeys(ByRef Strings As System.Array) As System.Array
@@ -260,9 +260,9 @@ Friend MustInherit Class RtdTable
     ''' </summary>
     Friend Function GetNewRows() As RtdRow()
         SyncLock NewRowsLock
-            Dim clone As RtdRow() = NewRows.ToArray
+            Dim rows As RtdRow() = NewRows.ToArray
             NewRows.Clear()
-            Return clone
+            Return rows
         End SyncLock
     End Function
 
@@ -289,27 +289,27 @@ Friend MustInherit Class RtdTable
     End Property
 
     Friend Function GetRow(ByVal rowID As String, ByRef keys As System.Array) As RtdRow
-        Dim ret As RtdRow = Nothing
-        If Not _Rows.TryGetValue(rowID, ret) Then
+        Dim row As RtdRow = Nothing
+        If Not _Rows.TryGetValue(rowID, row) Then
 
             If RtdConfiguration.TraceLicensing Then RtdTrace.TraceGetNewRow(rowID, LicensedRowCount, NonLicensedRowCount)
 
-            ret = CreateRow(rowID, keys)
+            row = CreateRow(rowID, keys)
 
             ' A row that CreateRow declines is not stored, so a later call for the same ID tries
             ' again.
-            If ret Is Nothing Then Return Nothing
+            If row Is Nothing Then Return Nothing
 
             SyncLock RowsLock
-                _Rows.Add(rowID, ret)
+                _Rows.Add(rowID, row)
             End SyncLock
             SyncLock NewRowsLock
-                NewRows.Add(ret)
+                NewRows.Add(row)
             End SyncLock
             ' DataManager must be set before the first new row, or this throws.
             Me.DataManager.Add(Me)
         End If
-        Return ret
+        Return row
     End Function
 
     Public MustOverride Function CreateRow(ByVal rowID As String, ByRef keys As System.Array) As RtdRow

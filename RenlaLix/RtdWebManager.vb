@@ -170,8 +170,8 @@ Public Class RtdWebTableConfiguration
                 tableConfiguration.LoadOnSaturday = ConfigurationHelper.GetInteger(configurationSettings, "LoadOnSaturday", tableConfiguration.LoadOnSaturday)
                 tableConfiguration.LoadOnSunday = ConfigurationHelper.GetInteger(configurationSettings, "LoadOnSunday", tableConfiguration.LoadOnSunday)
 
-                Dim AuthProvider As String = ConfigurationHelper.GetString(configurationSettings, "AuthProvider", Nothing)
-                If String.Equals(AuthProvider, "Yahoo", StringComparison.OrdinalIgnoreCase) Then _
+                Dim authProviderName As String = ConfigurationHelper.GetString(configurationSettings, "AuthProvider", Nothing)
+                If String.Equals(authProviderName, "Yahoo", StringComparison.OrdinalIgnoreCase) Then _
                     tableConfiguration.AuthProvider = AuthProviders.Yahoo
 
                 ' showing the table configuration and data source configuration in the same file.
@@ -195,17 +195,17 @@ Public Class RtdWebTableConfiguration
         If Not System.IO.File.Exists(filename) Then Return Nothing
 
         Try
-            'Determine the interface name and note the task name
-            Dim aInterface As String = GetType(T).FullName
+            'Determine the interface name and note the plug-in's name
+            Dim interfaceName As String = GetType(T).FullName
 
             'Attempt to load the assembly
-            Dim aTask As System.Reflection.Assembly = Reflection.Assembly.LoadFrom(filename)
-            Dim taskName As String = aTask.GetName.Name
+            Dim plugInAssembly As System.Reflection.Assembly = Reflection.Assembly.LoadFrom(filename)
+            Dim plugInName As String = plugInAssembly.GetName.Name
 
-            'Examine the exported types to attempt to find the task factory
-            For Each exportedType As Type In aTask.GetExportedTypes
-                If exportedType.Name = taskName Then
-                    If Not exportedType.GetInterface(aInterface) Is Nothing Then
+            'Examine the exported types to attempt to find the plug-in's class
+            For Each exportedType As Type In plugInAssembly.GetExportedTypes
+                If exportedType.Name = plugInName Then
+                    If Not exportedType.GetInterface(interfaceName) Is Nothing Then
                         If Not exportedType.IsAbstract Then
                             Return DirectCast(System.Activator.CreateInstance(exportedType), T)
                         End If
@@ -253,9 +253,9 @@ Friend Class RtdWebTable
     End Function
 
     Public Overrides Function CreateRow(rowID As String, ByRef keys As System.Array) As RtdRow
-        Dim aRow As RtdWebRow = New RtdWebRow(Me, rowID, keys)
-        If String.IsNullOrEmpty(aRow.FileName) Then Return Nothing
-        Return aRow
+        Dim row As RtdWebRow = New RtdWebRow(Me, rowID, keys)
+        If String.IsNullOrEmpty(row.FileName) Then Return Nothing
+        Return row
     End Function
 
 End Class
@@ -285,9 +285,9 @@ Friend Class RtdWebRow
     Public Overrides Function GetProviderSpecificData(columnName As String, ByRef value As Object) As Boolean
         'Rows from the web are not static data, but may contain synonyms that provide
         'alternative names for the data.
-        Dim ColumnID As String = Nothing
-        If (DirectCast(Table, RtdWebTable).Configuration.Synonyms.TryGetValue(columnName, ColumnID) _
-        AndAlso Values.TryGetValue(ColumnID, value)) Then
+        Dim columnId As String = Nothing
+        If (DirectCast(Table, RtdWebTable).Configuration.Synonyms.TryGetValue(columnName, columnId) _
+        AndAlso Values.TryGetValue(columnId, value)) Then
             'the column name was translated into a data property successfully
             'and the value matching the data ID was found.
             Return True
@@ -300,7 +300,6 @@ End Class
 
 Friend Class RtdWebManager
     Implements IRtdManagerExtension, IDisposable
-    'OK, seriously first writing this is just to test the interface.
     Private WebDataManager As DataManager
     Private disposedValue As Boolean = False        ' To detect redundant calls
 

@@ -28,15 +28,15 @@ Friend Class WebDataManager
   ''' across batches so rows added during loading are throttled too.
   ''' </summary>
   Friend Overrides Sub DoLoad(table As RtdTable, worker As BackgroundWorker)
-    Dim abortTopics As Boolean = False
+    Dim delayRequired As Boolean = False
 
     Dim rows As RtdRow() = table.GetRows()
-    LoadRows(table, rows, abortTopics, worker)
+    LoadRows(table, rows, delayRequired, worker)
 
     ' Keeps loading rows that were added while earlier batches ran, until a pass returns none.
     rows = table.GetNewRows()
     Do While rows.Length > 0
-      LoadRows(table, rows, abortTopics, worker)
+      LoadRows(table, rows, delayRequired, worker)
       rows = table.GetNewRows()
     Loop
   End Sub
@@ -93,8 +93,8 @@ Friend Class WebDataManager
     Dim path As String = System.IO.Path.Combine(RtdConfiguration.DataCacheDirectory, DirectCast(row, RtdWebRow).FileName)
     If IO.File.Exists(path) Then
       Dim values As Dictionary(Of String, Object) = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-      Dim err As Integer = DirectCast(row.Table, RtdWebTable).Configuration.DataProvider.GetDataFromFile(row.Keys, values, path)
-      If err = 0 Then
+      Dim result As Integer = DirectCast(row.Table, RtdWebTable).Configuration.DataProvider.GetDataFromFile(row.Keys, values, path)
+      If result = 0 Then
         Dim rowTime As DateTime = New IO.FileInfo(path).LastWriteTime
         row.Update(values, rowTime)
       End If
@@ -208,7 +208,7 @@ Friend Class WebDataManager
     End If
   End Sub
 
-  ' Run on UpdateUrlHelper thread
+  ' Runs on the data manager's worker thread.
   Friend Shared Sub DownloadFile(row As RtdRow, url As String, cacheFileName As String, ByRef fileTime As DateTime, values As Dictionary(Of String, Object))
     Dim table As RtdWebTable = DirectCast(row.Table, RtdWebTable)
     Dim provider As IDataProvider3 = table.Configuration.DataProvider
@@ -281,8 +281,7 @@ Friend Class WebDataManager
   Friend Shared Function DownloadData(url As String, useYahooKey As Boolean, fileName As String, ByRef message As String) As Integer
     Dim webResponseStatusCode As Integer
     Try
-      Dim request As HttpWebRequest = Nothing
-      request = DirectCast(WebRequest.Create(url), HttpWebRequest)
+      Dim request As HttpWebRequest = DirectCast(WebRequest.Create(url), HttpWebRequest)
       request.Method = "GET"
       ' Requests are signed only when a consumer secret is configured.
       If useYahooKey AndAlso Not String.IsNullOrEmpty(RtdConfiguration.YahooConsumerSecret) Then

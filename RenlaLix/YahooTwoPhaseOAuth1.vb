@@ -286,9 +286,9 @@ Friend NotInheritable Class OAuthBase
         Dim indexOfValue As Integer = value.IndexOf("%"c)
 
         While indexOfValue >= 0 AndAlso indexOfValue < (value.Length - 2)
-            Dim valueenc As String = value.Substring(indexOfValue, 3)
-            Dim valuethenc As String = Chr(Int32.Parse(valueenc.Substring(1), System.Globalization.NumberStyles.HexNumber, System.Globalization.CultureInfo.InvariantCulture))
-            value = value.Replace(valueenc, valuethenc)
+            Dim escape As String = value.Substring(indexOfValue, 3)
+            Dim character As String = Chr(Int32.Parse(escape.Substring(1), System.Globalization.NumberStyles.HexNumber, System.Globalization.CultureInfo.InvariantCulture))
+            value = value.Replace(escape, character)
             indexOfValue = value.IndexOf("%"c)
         End While
         Return value
