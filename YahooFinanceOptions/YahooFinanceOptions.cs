@@ -599,20 +599,20 @@ namespace RenlaLix
 
         private static DateTime GetDateFromYahooCode(string code)
         {
-            var t = new DateTime(1970, 1, 1);
-            int j = int.Parse(code, NumberStyles.Integer, CultureInfo.InvariantCulture);
-            return t.AddSeconds(j);
+            var epoch = new DateTime(1970, 1, 1);
+            int seconds = int.Parse(code, NumberStyles.Integer, CultureInfo.InvariantCulture);
+            return epoch.AddSeconds(seconds);
         }
 
         /// <summary>
         /// Expresses the date as seconds since 1970-01-01, with the DateTime treated as UTC, e.g.
         /// 2024-01-19 00:00 gives "1705622400". This is the "date=" query value.
         /// </summary>
-        private static string GetYahooCodeFromDate(DateTime d)
+        private static string GetYahooCodeFromDate(DateTime date)
         {
-            var t = new DateTime(1970, 1, 1);
-            TimeSpan s = d.Subtract(t);
-            return s.TotalSeconds.ToString("G", CultureInfo.InvariantCulture);
+            var epoch = new DateTime(1970, 1, 1);
+            TimeSpan span = date.Subtract(epoch);
+            return span.TotalSeconds.ToString("G", CultureInfo.InvariantCulture);
         }
     }
 }
