@@ -3,7 +3,8 @@ Imports System.Globalization
 
 Namespace Galtario.Rtd.Providers
 ''' <summary>
-''' Provider Yahoo Finance Historical Days
+''' Base of the Yahoo Finance historical price providers; a derived class gives the URL pattern and
+''' the refresh interval.
 ''' </summary>
 ''' <remarks>
 ''' </remarks>
