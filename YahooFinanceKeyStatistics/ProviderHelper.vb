@@ -84,7 +84,7 @@ Friend Class ProviderHelper
             value = Nothing
             If (values.TryGetValue(name, value) AndAlso Not (value Is Nothing)) Then
                 If TypeOf value Is String Then
-                    If TryParseNumber(value, v) Then
+                    If TryParseNumber(CStr(value), v) Then
                         If name.IndexOf(" "c) < 0 Then values(name & "$") = v
                         values(name & " $") = v
                     End If

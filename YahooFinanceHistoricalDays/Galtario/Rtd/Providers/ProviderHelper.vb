@@ -108,7 +108,7 @@ Namespace Galtario.Rtd.Providers
                 value = Nothing
                 If values.TryGetValue(name, value) AndAlso value IsNot Nothing Then
                     If TypeOf value Is String Then
-                        If TryParseNumber(value, v) Then
+                        If TryParseNumber(CStr(value), v) Then
                             ' A name with a space gets only the "name $" key. A name without one
                             ' gets both "name$" and "name $".
                             If name.IndexOf(" "c) < 0 Then
